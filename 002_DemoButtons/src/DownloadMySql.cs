@@ -45,7 +45,7 @@ namespace DemoButtons
                     messaggio.Text = "Download terminato. Decomprimo il file, attendere prego...";
                     Application.DoEvents();
                     string fileZipPath = DestinationFilePath;
-                    string newPath = Application.StartupPath + "\\MySql_Zip";
+                    string newPath = Application.StartupPath + "/MySql_Zip";
 
                     if (!Directory.Exists(newPath))
                         Directory.CreateDirectory(newPath);
@@ -104,7 +104,7 @@ namespace DemoButtons
                         if (schema.Rows.Count == 0)
                         {
                             //Il database non esiste, lo creiamo
-                            var script = File.ReadAllText(Application.StartupPath + "\\scriptgestpremi.sql");
+                            var script = File.ReadAllText(Application.StartupPath + "/scriptgestpremi.sql");
 
                             var s = new MySql.Data.MySqlClient.MySqlScript(conn1);
 
