@@ -1,6 +1,7 @@
 #!/usr/bin/env bash
 # One place for the suite: install, stand-in services, build, tests, and each program's start.
 #   bash run.sh test     install what is missing, start the stand-ins, build every part, run every test
+#   bash run.sh 001 [F|A|E] [EPMODE]   the same set-up, then 001 in .run/001 on fresh stand-in files
 #   bash run.sh 002      the same set-up, then 002's example (DownloadMySQL, then ElencoGare) in .run/002
 set -eu
 top=$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)
@@ -9,10 +10,10 @@ run="$top/.run"
 
 setup() {
   if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null || ! command -v mariadbd >/dev/null \
-     || ! /usr/bin/python3 -c 'import pyftpdlib' 2>/dev/null || ! command -v sqlite3 >/dev/null || ! command -v zip >/dev/null; then
+     || ! /usr/bin/python3 -c 'import pyftpdlib' 2>/dev/null || ! command -v sqlite3 >/dev/null || ! command -v zip >/dev/null || ! command -v ip >/dev/null; then
     apt-get update -qq
     DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-devel xvfb xauth mariadb-server mariadb-client \
-      python3-pyftpdlib sqlite3 zip openssl fonts-dejavu-core >/dev/null
+      python3-pyftpdlib sqlite3 zip openssl iproute2 fonts-dejavu-core >/dev/null
   fi
   bash stubs/services.sh
 }
@@ -57,11 +58,17 @@ case "${1:-}" in
     echo "$passed passed, $failed failed"
     [ "$failed" = 0 ]
     ;;
+  001)
+    setup; build
+    bash stubs/prepara-001.sh "$run/001" "${2:-F}" "${3:-0}"
+    cd "$run/001"
+    start "$top/001_GestGareLive/src/bin/Debug/net48/GestGareLive.exe"
+    ;;
   002)
     setup; build
     mkdir -p "$run/002" && cd "$run/002"
     [ -f '\GestGare.mdb' ] || sqlite3 '\GestGare.mdb' < "$top/stubs/access/demobuttons.sql"
     start "$top/002_DemoButtons/src/bin/Debug/net48/DemoButtons.exe"
     ;;
-  *) sed -n '2,5p' "$0"; exit 2 ;;
+  *) sed -n '2,6p' "$0"; exit 2 ;;
 esac

@@ -1,10 +1,14 @@
 #!/usr/bin/env bash
 # STAND-IN services for the programs' outside servers, all on this machine (run as root):
-# - the MySQL servers (live results, local ones) -> MariaDB on 127.0.0.1:3306, data under .run/mariadb,
+# - the MySQL servers (live results, local ones) -> MariaDB on port 3306 of the loopback addresses below, data under .run/mariadb,
 #   with TLS (self-signed), lower_case_table_names=1, no strict mode, LOCAL INFILE allowed;
 #   accounts take exactly the user names and passwords that the code writes;
 # - the FTP servers -> pyftpdlib on 127.0.0.1:21 serving .run/ftp to the code's FTP user;
-# - the host names of the code's connection strings and FTP URLs -> 127.0.0.1 in /etc/hosts.
+# - the host names of the code's connection strings and FTP URLs -> loopback addresses in /etc/hosts.
+# MySql.Data follows at most one authentication switch, so one MariaDB account takes at most two
+# passwords: each host name gets its own loopback address (added to lo) and root account there, with the
+# passwords the code sends to that name. results.example is sent three; the third (YOUR_DB_PASSWORD,
+# principale.10.vb) is refused.
 # Idempotent: a service that already answers is left running.
 set -eu
 here=$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)
@@ -12,11 +16,26 @@ top=$(dirname "$here")
 run="$top/.run"
 mkdir -p "$run"
 
-hosts="downloads.example live-server.example db-server.example db.example db.results.example dbserver.example
-remote-db.example results-db.example results-host.example results-server.example results.example"
-for h in $hosts; do
-  grep -qE "^127\.0\.0\.1\s+$h\s*$" /etc/hosts || echo "127.0.0.1 $h" >> /etc/hosts
-done
+# name, loopback address, the root passwords the code sends to it
+hosts="localhost 127.0.0.1 :<DB_PASSWORD>
+downloads.example 127.0.0.1
+live-server.example 127.0.0.1
+db.results.example 127.0.0.2 <PASSWORD>
+remote-db.example 127.0.0.3 YOUR_DB_PASSWORD
+results-db.example 127.0.0.4 DB_PASSWORD:YOUR_DB_PASSWORD
+db.example 127.0.0.5 YOUR_DB_PASSWORD:YOUR_PASSWORD
+results.example 127.0.0.6 YOUR_PASSWORD:<password>
+results-server.example 127.0.0.7 YOUR_PASSWORD
+results-host.example 127.0.0.8 <password>
+db-server.example 127.0.0.9 <DB_PASSWORD>
+dbserver.example 127.0.0.10 <DB_PASSWORD>"
+addresses=""
+while read -r name ip _; do
+  [ "$name" = localhost ] && continue
+  ip addr show dev lo | grep -q " $ip/" || ip addr add "$ip/32" dev lo
+  hostsfile=$(grep -vE "\s$name\s*\$" /etc/hosts); printf '%s\n%s\n' "$hostsfile" "$ip $name" > /etc/hosts
+  case ",$addresses," in *",$ip,"*) ;; *) addresses="$addresses,$ip" ;; esac
+done <<< "$hosts"
 
 # ---- MariaDB ----
 db="$run/mariadb"
@@ -30,24 +49,25 @@ if ! sql -e 'select 1' >/dev/null 2>&1; then
       -keyout "$db/key.pem" -out "$db/cert.pem" >/dev/null 2>&1
   fi
   mariadbd --no-defaults --user=root --datadir="$db/data" --socket="$sock" --pid-file="$db/mysqld.pid" \
-    --bind-address=127.0.0.1 --port=3306 --lower-case-table-names=1 --sql-mode=NO_ENGINE_SUBSTITUTION \
+    --bind-address="${addresses#,}" --port=3306 --lower-case-table-names=1 --sql-mode=NO_ENGINE_SUBSTITUTION \
     --local-infile=1 --ssl-cert="$db/cert.pem" --ssl-key="$db/key.pem" --log-error="$db/error.log" &
   for _ in $(seq 60); do sql -e 'select 1' >/dev/null 2>&1 && break; sleep 0.5; done
   sql -e 'select 1' >/dev/null
 fi
-# Every password the code's root connection strings carry, and none (DownloadMySQL on localhost).
-auth="mysql_native_password USING PASSWORD('')"
-for p in 'YOUR_DB_PASSWORD' '<PASSWORD>' 'YOUR_PASSWORD' '<DB_PASSWORD>' 'DB_PASSWORD' '<password>'; do
-  auth="$auth OR mysql_native_password USING PASSWORD('$p')"
-done
-sql <<SQL
-DELETE FROM mysql.global_priv WHERE User = '';
-FLUSH PRIVILEGES;
-ALTER USER 'root'@'localhost' IDENTIFIED VIA $auth OR unix_socket;
-CREATE USER IF NOT EXISTS 'root'@'127.0.0.1';
-ALTER USER 'root'@'127.0.0.1' IDENTIFIED VIA $auth;
-GRANT ALL PRIVILEGES ON *.* TO 'root'@'127.0.0.1' WITH GRANT OPTION;
-SQL
+# One root account an address, with its passwords; root on localhost also by socket for this script.
+{
+  echo "DELETE FROM mysql.global_priv WHERE User = ''; FLUSH PRIVILEGES;"
+  while read -r name ip pw; do
+    [ -n "$pw" ] || continue
+    host=$ip; [ "$name" = localhost ] && host=localhost
+    auth=""
+    IFS=: read -ra list <<< "$pw"
+    for p in "${list[@]}"; do auth="$auth${auth:+ OR }mysql_native_password USING PASSWORD('$p')"; done
+    [ "$host" = localhost ] && auth="$auth OR unix_socket"
+    echo "CREATE USER IF NOT EXISTS 'root'@'$host'; ALTER USER 'root'@'$host' IDENTIFIED VIA $auth;"
+    echo "GRANT ALL PRIVILEGES ON *.* TO 'root'@'$host' WITH GRANT OPTION;"
+  done <<< "$hosts"
+} | sql
 for f in "$here"/mysql/*.sql; do
   [ -e "$f" ] && sql < "$f"
 done
@@ -64,4 +84,4 @@ if ! (exec 3<>/dev/tcp/127.0.0.1/21) 2>/dev/null; then
   /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p 21 -w -d "$ftp" -u administrator -P '<FTP_PASSWORD>' >"$run/ftp.log" 2>&1 &
   for _ in $(seq 40); do (exec 3<>/dev/tcp/127.0.0.1/21) 2>/dev/null && break; sleep 0.25; done
 fi
-echo "stand-in services up: MariaDB 127.0.0.1:3306, FTP 127.0.0.1:21"
+echo "stand-in services up: MariaDB port 3306 on ${addresses#,}, FTP 127.0.0.1:21"

@@ -165,8 +165,8 @@ Partial Public Class principale
             Application.Exit()
         End If
 
-        If Not IO.Directory.Exists(Application.StartupPath & "\csv") Then
-            IO.Directory.CreateDirectory(Application.StartupPath & "\csv")
+        If Not IO.Directory.Exists(Application.StartupPath & "/csv") Then
+            IO.Directory.CreateDirectory(Application.StartupPath & "/csv")
         End If
         data2 = Now
         data2 = data2.AddDays(2)
@@ -191,8 +191,8 @@ Partial Public Class principale
         oktemporizzatore = True
         NotifyIcon1.BalloonTipText = "GestGare Live Results"
         NotifyIcon1.Text = "Example Software"
-        Me.WindowState = FormWindowState.Minimized
         Me.ShowInTaskbar = False
+        Me.WindowState = FormWindowState.Minimized
         NotifyIcon1.Visible = True
         temporizzatore.Enabled = True
         timerprogrammaiscrizioni.Enabled = True

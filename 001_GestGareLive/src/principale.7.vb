@@ -66,9 +66,9 @@ Partial Public Class principale
                 ' Now().ToString depends on the machine culture. "/" and ":" are replaced with
                 ' spaces because Windows file names cannot hold them. The csv folder under
                 ' StartupPath must exist, or File.Create throws into the outer Catch.
-                Dim nomefileTestata As String = Application.StartupPath & "\csv\classifichetestata" & Now().ToString.Replace("/", " ").Replace(":", " ") & ".csv"
-                Dim NomeFile2 As String = Application.StartupPath & "\csv\classificheriga" & Now().ToString.Replace("/", " ").Replace(":", " ") & ".csv"
-                Dim nomefileserie As String = Application.StartupPath & "\csv\classificheserie" & Now().ToString.Replace("/", " ").Replace(":", " ") & ".csv"
+                Dim nomefileTestata As String = Application.StartupPath & "/csv/classifichetestata" & Now().ToString.Replace("/", " ").Replace(":", " ") & ".csv"
+                Dim NomeFile2 As String = Application.StartupPath & "/csv/classificheriga" & Now().ToString.Replace("/", " ").Replace(":", " ") & ".csv"
+                Dim nomefileserie As String = Application.StartupPath & "/csv/classificheserie" & Now().ToString.Replace("/", " ").Replace(":", " ") & ".csv"
 
                 Dim MyFileTestata As FileStream = File.Create(nomefileTestata)
                 Dim MyFileRiga As FileStream = File.Create(NomeFile2)
@@ -187,7 +187,7 @@ Partial Public Class principale
                                 RigaRiga = ""
                                 RigaRiga = ""
                                 RigaRiga = dataSet.Tables(0).Rows(i)(0).ToString + ";" + dataSet.Tables(0).Rows(i)(1).ToString + ";" + dataSet.Tables(0).Rows(i)(4) + ";"
-                                RigaRiga = RigaRiga & "3;" & (n - 21).ToString & ";" & dataSet.Tables(0).Rows(i)("Americano" & n.ToString).ToString & ";"
+                                RigaRiga = RigaRiga & "3;" & n.ToString & ";" & dataSet.Tables(0).Rows(i)("Americano" & n.ToString).ToString & ";"
                                 RigaRiga = RigaRiga & vbCrLf
                                 Dim encodingDataR As Byte() = New UTF8Encoding(True).GetBytes(RigaRiga)
                                 myfileserie.Write(encodingDataR, 0, encodingDataR.Length)
