@@ -7,8 +7,8 @@
 # - the host names of the code's connection strings and FTP URLs -> loopback addresses in /etc/hosts.
 # MySql.Data follows at most one authentication switch, so one MariaDB account takes at most two
 # passwords: each host name gets its own loopback address (added to lo) and root account there, with the
-# passwords the code sends to that name. results.example is sent three; the third (YOUR_DB_PASSWORD,
-# principale.10.vb) is refused.
+# passwords the code sends to that name. results.example is sent three: mysqlproxy.py relays it to the
+# account of 127.0.0.6.
 # Idempotent: a service that already answers is left running.
 set -eu
 here=$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)
@@ -16,7 +16,7 @@ top=$(dirname "$here")
 run="$top/.run"
 mkdir -p "$run"
 
-# name, loopback address, the root passwords the code sends to it
+# name ("-": an account only), loopback address, the root passwords the code sends to it ("relay": mysqlproxy.py)
 hosts="localhost 127.0.0.1 :<DB_PASSWORD>
 downloads.example 127.0.0.1
 live-server.example 127.0.0.1
@@ -24,16 +24,20 @@ db.results.example 127.0.0.2 <PASSWORD>
 remote-db.example 127.0.0.3 YOUR_DB_PASSWORD
 results-db.example 127.0.0.4 DB_PASSWORD:YOUR_DB_PASSWORD
 db.example 127.0.0.5 YOUR_DB_PASSWORD:YOUR_PASSWORD
-results.example 127.0.0.6 YOUR_PASSWORD:<password>
+results.example 127.0.0.11 relay
+- 127.0.0.6 <password>
 results-server.example 127.0.0.7 YOUR_PASSWORD
 results-host.example 127.0.0.8 <password>
 db-server.example 127.0.0.9 <DB_PASSWORD>
 dbserver.example 127.0.0.10 <DB_PASSWORD>"
 addresses=""
-while read -r name ip _; do
+while read -r name ip pw; do
   [ "$name" = localhost ] && continue
   ip addr show dev lo | grep -q " $ip/" || ip addr add "$ip/32" dev lo
-  hostsfile=$(grep -vE "\s$name\s*\$" /etc/hosts); printf '%s\n%s\n' "$hostsfile" "$ip $name" > /etc/hosts
+  if [ "$name" != - ]; then
+    hostsfile=$(grep -vE "\s$name\s*\$" /etc/hosts); printf '%s\n%s\n' "$hostsfile" "$ip $name" > /etc/hosts
+  fi
+  [ "$pw" = relay ] && continue
   case ",$addresses," in *",$ip,"*) ;; *) addresses="$addresses,$ip" ;; esac
 done <<< "$hosts"
 
@@ -58,7 +62,7 @@ fi
 {
   echo "DELETE FROM mysql.global_priv WHERE User = ''; FLUSH PRIVILEGES;"
   while read -r name ip pw; do
-    [ -n "$pw" ] || continue
+    [ -n "$pw" ] && [ "$pw" != relay ] || continue
     host=$ip; [ "$name" = localhost ] && host=localhost
     auth=""
     IFS=: read -ra list <<< "$pw"
@@ -71,6 +75,14 @@ fi
 for f in "$here"/mysql/*.sql; do
   [ -e "$f" ] && sql < "$f"
 done
+sql EP0001 < "$here/ep0001.sql"
+
+# ---- the relay for results.example ----
+read -r _ relayip _ <<< "$(grep ' relay$' <<< "$hosts")"
+if ! (exec 3<>"/dev/tcp/$relayip/3306") 2>/dev/null; then
+  /usr/bin/python3 "$here/mysqlproxy.py" "$relayip" 127.0.0.6 >"$run/mysqlproxy.log" 2>&1 &
+  for _ in $(seq 40); do (exec 3<>"/dev/tcp/$relayip/3306") 2>/dev/null && break; sleep 0.25; done
+fi
 
 # ---- FTP ----
 ftp="$run/ftp"

@@ -72,6 +72,35 @@ Partial Public Class principale
         wd.Enabled = 1
     End Sub
 
+    Private Sub temporizzatore_Tick(sender As Object, e As EventArgs) Handles temporizzatore.Tick
+        temporizzatore.Enabled = 0
+        leggi_risultati_serie_non_numeriche()
+        If risultatidue Then leggi_risultati_serie_non_numeriche_2022()
+        leggi_risultati_serie_a_b_q()
+        aggiorna_stato_batteria()
+        recupera_piattelli()
+        temporizzatore.Enabled = 1
+    End Sub
+
+    Private Sub timerprogrammaiscrizioni_Tick(sender As Object, e As EventArgs) Handles timerprogrammaiscrizioni.Tick
+        timerprogrammaiscrizioni.Enabled = 0
+        leggi_aggiorna_programma()
+        leggi_iscrizioni()
+        timerprogrammaiscrizioni.Enabled = 1
+    End Sub
+
+    Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click
+        timerprogrammaiscrizioni_Tick(sender, e)
+    End Sub
+
+    Private Sub Button4_Click(sender As Object, e As EventArgs) Handles Button4.Click
+        importa_societa()
+    End Sub
+
+    Private Sub Button5_Click(sender As Object, e As EventArgs) Handles Button5.Click
+        controlla_aggiornamenti()
+    End Sub
+
     ''' <summary>
     ''' Individual counterpart of importa_classifiche_squadra: the rankings of every group that is
     ''' not a team group (Cod_Gruppo below 300 or from 500) of today's competitions. The groups go

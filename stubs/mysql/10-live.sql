@@ -1,7 +1,8 @@
 -- STAND-IN schema of the live-results MySQL server (one place for it): the licence-code database of the
 -- stand-in data (GG01) and `impostazioni`, with the tables and columns the jobs use. Tables that LOAD DATA
 -- fills without a column list keep the order of the files' fields. `programma` lacks DoppiettoPC and
--- `iscrizioni` lacks IDShootingData: the program adds them at start. Also the local EP0001 database.
+-- `iscrizioni` lacks IDShootingData: the program adds them at start. Also the local EP0001 database (its tables
+-- and rows: stubs/ep0001.sql).
 CREATE DATABASE IF NOT EXISTS GG01;
 USE GG01;
 CREATE TABLE IF NOT EXISTS programma (
@@ -57,11 +58,6 @@ CREATE TABLE IF NOT EXISTS storicopdfodt (CodiceSocieta VARCHAR(10), Anno INT, G
 CREATE TABLE IF NOT EXISTS societa (Codice VARCHAR(10) PRIMARY KEY, Denominazione VARCHAR(100), Localita VARCHAR(60));
 
 CREATE DATABASE IF NOT EXISTS EP0001;
-USE EP0001;
-CREATE TABLE IF NOT EXISTS NOMI (GARA INT, GIORNO VARCHAR(2), N_CAMPO INT, BATTERIA INT, Disc VARCHAR(5), Serie VARCHAR(2),
-  Pettorale1 INT, Pettorale2 INT, Pettorale3 INT, Pettorale4 INT, Pettorale5 INT, Pettorale6 INT);
-CREATE TABLE IF NOT EXISTS RISULTATI (N_Campo INT, BATTERIA INT, Gara INT, Pettorale INT, SERIE VARCHAR(2), Specialita VARCHAR(5),
-  Piattelli VARCHAR(60));
 CREATE USER IF NOT EXISTS 'epuser'@'localhost' IDENTIFIED BY '<password>';
 CREATE USER IF NOT EXISTS 'epuser'@'127.0.0.1' IDENTIFIED BY '<password>';
 GRANT ALL PRIVILEGES ON EP0001.* TO 'epuser'@'localhost';

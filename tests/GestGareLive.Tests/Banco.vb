@@ -19,6 +19,13 @@ Module Banco
         Return dir
     End Function
 
+    ''' <summary>Changes a stand-in Access file of the working folder.</summary>
+    Public Sub Accesso(file As String, sql As String)
+        Dim p = Process.Start(New ProcessStartInfo("sqlite3", """" & file & """ """ & sql & """") With {.UseShellExecute = False})
+        p.WaitForExit()
+        Assert.Equal(0, p.ExitCode)
+    End Sub
+
     Public Function Esegui(sql As String) As Object
         Using conn As New MySqlConnection(Server)
             conn.Open()
@@ -35,9 +42,24 @@ Module Banco
         End While
     End Sub
 
-    Public Sub Clicca(form As Form, nome As String)
+    ''' <summary>Clicks a button and closes each message box it opens, answering no; returns their texts.</summary>
+    Public Function Clicca(form As Form, nome As String) As List(Of String)
+        Dim messaggi As New List(Of String)
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick, Sub()
+                                   For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                       If f.GetType().Name = "MessageBoxForm" Then
+                                           messaggi.Add(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f))
+                                           f.Close()
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
         CType(form.Controls.Find(nome, True).Single(), Button).PerformClick()
-    End Sub
+        Application.DoEvents()
+        timer.Stop()
+        Return messaggi
+    End Function
 
     Private gestore As Boolean
 
