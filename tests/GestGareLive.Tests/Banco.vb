@@ -21,7 +21,9 @@ Module Banco
 
     ''' <summary>Changes a stand-in Access file of the working folder.</summary>
     Public Sub Accesso(file As String, sql As String)
-        Dim p = Process.Start(New ProcessStartInfo("sqlite3", """" & file & """ """ & sql & """") With {.UseShellExecute = False})
+        Dim p = Process.Start(New ProcessStartInfo("sqlite3", """" & file & """") With {.UseShellExecute = False, .RedirectStandardInput = True})
+        p.StandardInput.Write(sql & ";" & vbLf)
+        p.StandardInput.Close()
         p.WaitForExit()
         Assert.Equal(0, p.ExitCode)
     End Sub
