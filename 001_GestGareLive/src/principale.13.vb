@@ -224,7 +224,7 @@ Partial Public Class principale
                         doc.SetMargins(0, 36, 0, 36)
 
                         Dim carattere As PdfFont
-                        carattere = PdfFontFactory.CreateFont(Application.StartupPath + "\javatext.ttf")
+                        carattere = PdfFontFactory.CreateFont(Application.StartupPath + "/javatext.ttf")
                         Dim rotation As PdfNumber = New PdfNumber(90)
                         pdfDoc.SetDefaultPageSize(PageSize.A4.Rotate())
 
@@ -262,7 +262,7 @@ Partial Public Class principale
                             For k = 0 To dt2.Rows.Count - 1
                                 i4 += 1
                                 If prima = True Then
-                                    Dim logojourn As String = Application.StartupPath + "\" + "STUDIO-ESEMPIO.jpg"
+                                    Dim logojourn As String = Application.StartupPath + "/" + "STUDIO-ESEMPIO.jpg"
                                     Dim imagein As Single = 50
                                     Dim imageins As Image = New Image(ImageDataFactory.Create(logojourn))
                                     Dim cellsocietajournal As Cell = New Cell()
@@ -360,7 +360,7 @@ Partial Public Class principale
                         Try
                             requestx.Method = WebRequestMethods.Ftp.UploadFile
                             requestx.Credentials = New NetworkCredential("administrator", "<FTP_PASSWORD>")
-                            Dim buffer As Byte() = File.ReadAllBytes(Application.StartupPath + "\" + ofipdf)
+                            Dim buffer As Byte() = File.ReadAllBytes(ofipdf)
 
                             requestx.ContentLength = buffer.Length
                             Using dataStream As Stream = requestx.GetRequestStream()

@@ -1,0 +1,27 @@
+Imports System.Diagnostics
+
+''' <summary>The shooting-order PDF that the scoreboard pass makes, uploads over FTP and records.</summary>
+Public Class OrdineTiroTests
+
+    <Fact>
+    Public Sub PdfDellOrdineDiTiroCaricatoERegistrato()
+        Prepara("F")
+        Esegui("DELETE FROM impostazioni.storicopdfodt")
+        Dim nome As String = "GG01-" & Now.Year & "-15-1.pdf"
+        Dim caricato As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../.run/ftp/liveresults/odt", nome))
+        File.Delete(caricato)
+        Dim f = Avvia()
+        Attendi(2500)
+        f.timerfast.Enabled = False
+        f.Dispose()
+
+        Assert.Equal(nome, Esegui("SELECT Pdf FROM impostazioni.storicopdfodt WHERE CodiceSocieta = 'GG01' AND Gara = 15 AND Giorno = 1"))
+        Dim p = Process.Start(New ProcessStartInfo("pdftotext", """" & caricato & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim testo As String = p.StandardOutput.ReadToEnd()
+        p.WaitForExit()
+        Assert.Contains("Tiro a Volo Esempio - Gran Premio Live", testo)
+        Assert.Contains("Orario: 09.00, Serie: 1", testo)
+        Assert.Contains("BIANCHI LUCA", testo)
+        Assert.Contains("1-SEN", testo)
+    End Sub
+End Class
