@@ -22,7 +22,7 @@ Public Class AvvioTests
 
         ' The heartbeat rewrites watchdog.txt every 2.5 s.
         File.Delete("C:\GestGare\watchdog.txt")
-        Attendi(3000)
+        Attendi(10000, Function() File.Exists("C:\GestGare\watchdog.txt"))
         Assert.True(File.Exists("C:\GestGare\watchdog.txt"))
 
         Clicca(f, "Button2")

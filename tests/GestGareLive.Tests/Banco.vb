@@ -35,10 +35,10 @@ Module Banco
         End Using
     End Function
 
-    ''' <summary>Pumps the message loop for the given time, so the form's timers tick.</summary>
-    Public Sub Attendi(millisecondi As Integer)
+    ''' <summary>Pumps the message loop, so the form's timers tick, for the given time or until the condition holds.</summary>
+    Public Sub Attendi(millisecondi As Integer, Optional finche As Func(Of Boolean) = Nothing)
         Dim fine = DateTime.Now.AddMilliseconds(millisecondi)
-        While DateTime.Now < fine
+        While DateTime.Now < fine AndAlso (finche Is Nothing OrElse Not finche())
             Application.DoEvents()
             Threading.Thread.Sleep(20)
         End While

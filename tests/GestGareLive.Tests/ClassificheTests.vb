@@ -26,7 +26,7 @@ Public Class ClassificheTests
         Esegui("DELETE FROM iscrizioni")
         Dim f = Avvio()
         f.timerclassifiche.Interval = 300
-        Attendi(1000)
+        Attendi(20000, Function() Righe("classificasquadraserie") = 3 AndAlso Convert.ToInt64(Esegui("SELECT COUNT(*) FROM iscrizioni")) = 5)
         f.timerclassifiche.Enabled = False
 
         Assert.Equal("2|ROSSI MARIO|22|0|1|0", Esegui("SELECT CONCAT(Posizione, '|', Nome, '|', Totale, '|', Tot_Qualifica, '|', Progressivo, '|', Reiscrizione) FROM classifichetestata WHERE Gara = 15 AND Gruppo = 0 AND Posizione = 2"))

@@ -2,11 +2,11 @@
 Public Class LiveTests
 
     Private Shared Function Riga(progressivoiscr As Integer) As String
-        Return Esegui("SELECT CONCAT(Piattelli, '|', TotaleBuoni, '|', TotalePiattelli) FROM risultatiriga WHERE ProgressivoIscr = " & progressivoiscr).ToString()
+        Return Convert.ToString(Esegui("SELECT CONCAT(Piattelli, '|', TotaleBuoni, '|', TotalePiattelli) FROM risultatiriga WHERE ProgressivoIscr = " & progressivoiscr))
     End Function
 
-    Private Shared Sub Passa(f As GestGare_Live.principale)
-        Attendi(2500)
+    Private Shared Sub Passa(f As GestGare_Live.principale, finche As Func(Of Boolean))
+        Attendi(20000, finche)
         f.timerfast.Enabled = False
         f.Dispose()
     End Sub
@@ -25,7 +25,7 @@ Public Class LiveTests
         ' A squad on field 3, which ACQBOX disables, with targets in the file for it.
         Accesso("C:\GestGare\GestGare.mdb", "INSERT INTO BATTERIE (Anno, Gara, Giorno, Campo, Batteria, Squadra, Serie, Orario, flag_stato, Flag_Risultati, Flag_Nomi, Progressivo1, Reiscrizione1) VALUES (strftime('%Y','now'), 15, '1', 3, 1, 2, '1', '11.00', 1, 1, 1, 3, '0')")
 
-        Passa(Avvia())
+        Passa(Avvia(), Function() Riga(1) = "1101111011               |8|10" AndAlso Riga(5).StartsWith("110 "))
 
         Assert.Equal("1101111011               |8|10", Riga(1))
         Assert.Equal("1111111111111111111111111|25|25", Riga(2))
@@ -40,7 +40,7 @@ Public Class LiveTests
         Esegui("DELETE FROM risultatitestata; DELETE FROM risultatiriga")
         Accesso("C:\GestGare\GestGare.mdb", "UPDATE BATTERIE SET flag_stato = 2 WHERE Gara = 15")
 
-        Passa(Avvia())
+        Passa(Avvia(), Function() Riga(1) <> "" AndAlso Riga(5).StartsWith("110 "))
 
         ' The squad's own results stay, not the file's 1101111011.
         Assert.Equal("1111011111111101111111110|22|25", Riga(1))
@@ -55,7 +55,7 @@ Public Class LiveTests
         Dim testo = File.ReadAllText("C:\GestGare\SetUpGG.dat").Replace(vbCrLf & "0" & vbCrLf & "C:", vbCrLf & "1" & vbCrLf & "C:")
         File.WriteAllText("C:\GestGare\SetUpGG.dat", testo)
 
-        Passa(Avvia())
+        Passa(Avvia(), Function() Riga(1).StartsWith("0110") AndAlso Riga(5).StartsWith("1101"))
 
         Assert.Equal("0110                     |2|4", Riga(1))
         Assert.Equal("0011                     |2|4", Riga(2))
@@ -69,7 +69,7 @@ Public Class LiveTests
         ' Different targets in the Access files: the MySQL mode must not read them.
         Accesso("C:\GestGare\EP0001.mdb", "UPDATE RISULTATI SET Piattelli = '0000'")
 
-        Passa(Avvia())
+        Passa(Avvia(), Function() Riga(1).StartsWith("111110111101") AndAlso Riga(5).StartsWith("1101"))
 
         Assert.Equal("111110111101             |10|12", Riga(1))
         Assert.Equal("1101                                              |3|4", Riga(5))

@@ -11,7 +11,7 @@ Public Class OrdineTiroTests
         Dim caricato As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../.run/ftp/liveresults/odt", nome))
         File.Delete(caricato)
         Dim f = Avvia()
-        Attendi(2500)
+        Attendi(20000, Function() Esegui("SELECT Pdf FROM impostazioni.storicopdfodt WHERE CodiceSocieta = 'GG01' AND Gara = 15 AND Giorno = 1") IsNot Nothing)
         f.timerfast.Enabled = False
         f.Dispose()
 

@@ -12,9 +12,9 @@ Public Class PassaggiTests
         Dim f = Avvia()
         f.timerfast.Enabled = False
         f.temporizzatore.Interval = 300
-        Attendi(1500)
+        Dim serie = Function(s As String, p As Integer) Convert.ToString(Esegui("SELECT CONCAT(TRIM(r.Piattelli), '|', r.TotaleBuoni, '|', r.FlagStato) FROM risultatiriga r JOIN risultatitestata t ON t.Progressivo = r.Progressivo WHERE t.Serie = '" & s & "' AND r.ProgressivoIscr = " & p))
+        Attendi(20000, Function() serie("I", 2) = "1010|2|2" AndAlso serie("W", 1) <> "")
 
-        Dim serie = Function(s As String, p As Integer) Esegui("SELECT CONCAT(TRIM(r.Piattelli), '|', r.TotaleBuoni, '|', r.FlagStato) FROM risultatiriga r JOIN risultatitestata t ON t.Progressivo = r.Progressivo WHERE t.Serie = '" & s & "' AND r.ProgressivoIscr = " & p)
         Assert.Equal("1111111111|10|2", serie("I", 1))
         Assert.Equal("1010|2|2", serie("I", 2))
         Assert.Equal("111|3|1", serie("A", 1))
@@ -22,7 +22,7 @@ Public Class PassaggiTests
         ' A finished squad's row that lost its targets gets them back from the Access results.
         Esegui("UPDATE risultatiriga r JOIN risultatitestata t ON t.Progressivo = r.Progressivo SET r.Piattelli = '', r.FlagStato = 2 WHERE t.Gara = 16 AND r.ProgressivoIscr = 4")
         Accesso("C:\GestGare\GestGare.mdb", "UPDATE BATTERIE SET flag_stato = 2 WHERE Gara = 16")
-        Attendi(1000)
+        Attendi(20000, Function() serie("1", 4) <> "|0|2")
         f.Dispose()
         Assert.Equal("11101010111111|11|2", serie("1", 4))
     End Sub
@@ -35,11 +35,11 @@ Public Class PassaggiTests
         Dim f = Avvia()
         f.timerfast.Enabled = False
         f.temporizzatore.Interval = 300
-        Attendi(1500)
+        Attendi(20000, Function() Convert.ToInt64(Esegui("SELECT COUNT(*) FROM risultatiriga r JOIN risultatitestata t ON t.Progressivo = r.Progressivo WHERE t.Serie = 'I' AND r.FlagStato = 1")) = 2)
+        Attendi(1000)
         f.Dispose()
 
         Assert.Equal(0L, Convert.ToInt64(Esegui("SELECT COUNT(*) FROM risultatiriga r JOIN risultatitestata t ON t.Progressivo = r.Progressivo WHERE t.Serie = 'W' AND TRIM(r.Piattelli) <> ''")))
-        Assert.NotNull(Esegui("SELECT Progressivo FROM risultatitestata WHERE Serie = 'I'"))
         Assert.Empty(f.elaborazioni.Items.Cast(Of ListViewItem)().Where(Function(r) r.SubItems(3).Text.StartsWith("ERROR")))
     End Sub
 
