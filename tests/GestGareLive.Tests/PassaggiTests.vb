@@ -19,7 +19,9 @@ Public Class PassaggiTests
         Assert.Equal("1010|2|2", serie("I", 2))
         Assert.Equal("111|3|1", serie("A", 1))
         Assert.Equal("1111011111|9|1", serie("W", 1))
-        ' A finished squad's row that lost its targets gets them back from the Access results.
+        ' A finished squad's row that lost its targets gets them back from the Access results (the competition's
+        ' online programme, which the programme pass uploads, says it is today's).
+        Clicca(f, "Button3")
         Esegui("UPDATE risultatiriga r JOIN risultatitestata t ON t.Progressivo = r.Progressivo SET r.Piattelli = '', r.FlagStato = 2 WHERE t.Gara = 16 AND r.ProgressivoIscr = 4")
         Accesso("C:\GestGare\GestGare.mdb", "UPDATE BATTERIE SET flag_stato = 2 WHERE Gara = 16")
         Attendi(20000, Function() serie("1", 4) <> "|0|2")
