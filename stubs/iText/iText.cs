@@ -45,8 +45,7 @@ namespace iText.Kernel.Pdf
 
     public class PdfNumber
     {
-        public PdfNumber(double value) { Value = value; }
-        public double Value { get; }
+        public PdfNumber(double value) { }
     }
 }
 
@@ -262,9 +261,7 @@ namespace iText.Layout.Element
 
     public class AreaBreak
     {
-        internal readonly AreaBreakType Type;
-
-        public AreaBreak(AreaBreakType areaBreakType) { Type = areaBreakType; }
+        public AreaBreak(AreaBreakType areaBreakType) { }
     }
 }
 
