@@ -641,7 +641,7 @@ Partial Public Class principale
         'se il programma legge dal watch dog che è stata fatta una modifica,
         ''aggiorna il watchdog negli archivi
         Try
-            Dim ByteFile() = System.IO.File.ReadAllBytes("C:\GestGare\WATCHDOG.txt")
+            Dim ByteFile() = System.IO.File.ReadAllBytes("C:\GestGare\watchdog.txt")
 
             ' Sets the second byte of the file, so the file must hold at least two bytes. A
             ' missing or shorter file throws, and the empty Catch ignores it without logging.

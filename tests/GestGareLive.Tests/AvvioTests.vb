@@ -20,10 +20,10 @@ Public Class AvvioTests
         Assert.Equal(Asc("1"), CInt(File.ReadAllBytes("C:\GestGare\watchdog.txt")(1)))
         Assert.True(f.timerfast.Enabled And f.temporizzatore.Enabled And f.timerclassifiche.Enabled And f.timerprogrammaiscrizioni.Enabled And f.timerisrizioni.Enabled And f.wd.Enabled)
 
-        ' The heartbeat rewrites watchdog.txt every 2.5 s.
-        File.Delete("C:\GestGare\watchdog.txt")
-        Attendi(10000, Function() File.Exists("C:\GestGare\watchdog.txt"))
-        Assert.True(File.Exists("C:\GestGare\watchdog.txt"))
+        ' The heartbeat sets the second byte of the file it reads again every 2.5 s.
+        File.WriteAllText("C:\GestGare\watchdog.txt", "00")
+        Attendi(10000, Function() File.ReadAllText("C:\GestGare\watchdog.txt") = "01")
+        Assert.Equal("01", File.ReadAllText("C:\GestGare\watchdog.txt"))
 
         Clicca(f, "Button2")
         Assert.False(f.timerfast.Enabled Or f.temporizzatore.Enabled Or f.timerclassifiche.Enabled Or f.timerprogrammaiscrizioni.Enabled Or f.timerisrizioni.Enabled)
