@@ -49,15 +49,22 @@ namespace VisualCampi
             // Without administrator rights the app relaunches itself through the "runas" verb,
             // which prompts for elevation, and then shuts this instance down. The "restart"
             // argument is passed to the new process. Shutdown does not stop the constructor here,
-            // so the rest of the constructor still runs in this instance.
+            // so the rest of the constructor still runs in this instance. When the user declines
+            // the prompt, Start throws and this instance goes on without elevation.
             if (!IsAdministrator())
             {
                 var exeName = System.Diagnostics.Process.GetCurrentProcess().MainModule.FileName;
                 System.Diagnostics.ProcessStartInfo startInfo = new System.Diagnostics.ProcessStartInfo(exeName);
                 startInfo.Verb = "runas";
                 startInfo.Arguments = "restart";
-                System.Diagnostics.Process.Start(startInfo);
-                System.Windows.Application.Current.Shutdown();
+                try
+                {
+                    System.Diagnostics.Process.Start(startInfo);
+                    System.Windows.Application.Current.Shutdown();
+                }
+                catch (System.ComponentModel.Win32Exception)
+                {
+                }
             }
             try
             {

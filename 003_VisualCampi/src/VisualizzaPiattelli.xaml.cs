@@ -20,9 +20,9 @@ namespace VisualCampi
             InitializeComponent();
 
 
-            // Needs at least two monitors; with only one, index 1 throws IndexOutOfRangeException.
+            // The second monitor, or the only one when there is just one.
             Screen[] screens = Screen.AllScreens;
-            Rectangle screen2 = screens[1].WorkingArea;
+            Rectangle screen2 = screens[Math.Min(1, screens.Length - 1)].WorkingArea;
             this.Top = screen2.Top;
             this.Left = screen2.Left;
 
@@ -30,16 +30,15 @@ namespace VisualCampi
             // gives the DPI scale. At 150% scaling, 2880 / 1920 gives 1.5.
             var ScaleFactor = Math.Max(Screen.PrimaryScreen.WorkingArea.Width / SystemParameters.PrimaryScreenWidth, Screen.PrimaryScreen.WorkingArea.Height / SystemParameters.PrimaryScreenHeight);
             // These assignments replace the unscaled Top and Left set just above.
-            this.Left = System.Windows.Forms.Screen.AllScreens[1].WorkingArea.Left / ScaleFactor;
-            this.Top = System.Windows.Forms.Screen.AllScreens[1].WorkingArea.Top / ScaleFactor;
+            this.Left = screen2.Left / ScaleFactor;
+            this.Top = screen2.Top / ScaleFactor;
 
-            // Width and height are not divided by the scale, so on a scaled display the window is
-            // larger than the second monitor.
-            this.Width = System.Windows.Forms.Screen.AllScreens[1].WorkingArea.Width;
-            this.Height = System.Windows.Forms.Screen.AllScreens[1].WorkingArea.Height;
+            // Width and height are divided by the scale too, so the window fills the monitor.
+            this.Width = screen2.Width / ScaleFactor;
+            this.Height = screen2.Height / ScaleFactor;
 
-            contenitore.Width = System.Windows.Forms.Screen.AllScreens[1].WorkingArea.Width;
-            contenitore.Height = System.Windows.Forms.Screen.AllScreens[1].WorkingArea.Height;
+            contenitore.Width = screen2.Width / ScaleFactor;
+            contenitore.Height = screen2.Height / ScaleFactor;
 
             // Two grids side by side: the second starts at half the canvas width, so each takes
             // one half.
@@ -51,11 +50,11 @@ namespace VisualCampi
         {
             var ScaleFactor = Math.Max(Screen.PrimaryScreen.WorkingArea.Width / SystemParameters.PrimaryScreenWidth, Screen.PrimaryScreen.WorkingArea.Height / SystemParameters.PrimaryScreenHeight);
             var griglia = new System.Windows.Controls.DataGrid();
-            // Each grid is a quarter of the second monitor: half its width and half its height.
-            griglia.Width = System.Windows.Forms.Screen.AllScreens[1].WorkingArea.Width / 2;
-            griglia.Height = System.Windows.Forms.Screen.AllScreens[1].WorkingArea.Height / 2;
+            // Each grid is a quarter of the canvas: half its width and half its height.
+            griglia.Width = contenitore.Width / 2;
+            griglia.Height = contenitore.Height / 2;
             griglia.Margin = new Thickness(sx, ss, se, id);
-            griglia.Columns.Add(new System.Windows.Controls.DataGridTextColumn { Header = "Pett.", Width = new System.Windows.Controls.DataGridLength(30), FontSize = 48, Binding = new System.Windows.Data.Binding("Name") });
+            griglia.Columns.Add(new System.Windows.Controls.DataGridTextColumn { Header = "Pett.", Width = new System.Windows.Controls.DataGridLength(30), FontSize = 48, Binding = new System.Windows.Data.Binding("[Pett.]") });
             griglia.Columns.Add(new System.Windows.Controls.DataGridTemplateColumn { Header = "Tiratore", Width = new System.Windows.Controls.DataGridLength(100), CellTemplate = this.FindResource("ButtonEllipse") as DataTemplate });
 
             // One narrow column per target, headed 1 to 25, matching the 25 targets of a round.
@@ -67,10 +66,11 @@ namespace VisualCampi
             //imposta la testata
             BrushConverter bc = new BrushConverter();
             Setter ds1 = new Setter(System.Windows.Controls.DataGrid.BackgroundProperty, bc.ConvertFromString("#00bcd4"));
-            Setter ds2 = new Setter(System.Windows.Controls.DataGrid.ColumnHeaderHeightProperty, 200);
+            Setter ds2 = new Setter(System.Windows.Controls.DataGrid.ColumnHeaderHeightProperty, 200.0);
             Style ss1 = new Style(typeof(System.Windows.Controls.DataGrid));
             ss1.Setters.Add(ds1);
             ss1.Setters.Add(ds2);
+            griglia.Style = ss1;
             //! nome griglia
             griglia.Name = "griglia" + sx.ToString().Trim();
 
@@ -93,8 +93,8 @@ namespace VisualCampi
                     nr[q] = "A";
                 }
                 rd.Rows.Add(nr);
-                // This adds the whole table as an item on each pass, so the grid lists six items.
-                griglia.Items.Add(rd);
+                // Each pass adds the row just made, so the grid lists the six rows.
+                griglia.Items.Add(rd.DefaultView[i]);
             }
             // One cell style for every cell: red text on a cadet blue background.
             Style myteststyle = new Style(typeof(System.Windows.Controls.DataGridCell));
