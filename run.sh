@@ -10,10 +10,10 @@ run="$top/.run"
 
 setup() {
   if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null || ! command -v mariadbd >/dev/null \
-     || ! /usr/bin/python3 -c 'import pyftpdlib' 2>/dev/null || ! command -v sqlite3 >/dev/null || ! command -v zip >/dev/null || ! command -v ip >/dev/null || ! command -v pdftotext >/dev/null || [ ! -f /usr/share/fonts/truetype/dejavu/DejaVuSans.ttf ]; then
+     || ! /usr/bin/python3 -c 'import pyftpdlib, OpenSSL' 2>/dev/null || ! command -v sqlite3 >/dev/null || ! command -v zip >/dev/null || ! command -v ip >/dev/null || ! command -v pdftotext >/dev/null || [ ! -f /usr/share/fonts/truetype/dejavu/DejaVuSans.ttf ]; then
     apt-get update -qq
     DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-devel xvfb xauth mariadb-server mariadb-client \
-      python3-pyftpdlib sqlite3 zip openssl iproute2 fonts-dejavu-core poppler-utils >/dev/null
+      python3-pyftpdlib python3-openssl sqlite3 zip openssl iproute2 fonts-dejavu-core poppler-utils >/dev/null
   fi
   bash stubs/services.sh
 }

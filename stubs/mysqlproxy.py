@@ -5,11 +5,13 @@
 # connects to MariaDB from 127.0.0.6, whose root account takes <password>. It checks the client's
 # mysql_native_password answer against the three passwords and, when one fits, answers MariaDB's
 # challenge with <password>; any other answer goes on unchanged and MariaDB refuses it. A client that
-# asks for TLS is relayed unchanged (MariaDB checks its password itself). After the login it copies bytes.
-# Usage: mysqlproxy.py LISTEN_ADDRESS SOURCE_ADDRESS
+# asks for TLS gets it from the relay (with MariaDB's certificate), and the relay asks MariaDB for TLS in
+# turn, then reads the login inside it. After the login it copies bytes.
+# Usage: mysqlproxy.py LISTEN_ADDRESS SOURCE_ADDRESS CERT KEY
 import asyncio
 import hashlib
 import socket
+import ssl
 import sys
 
 ACCEPTED = [b'YOUR_PASSWORD', b'<password>', b'YOUR_DB_PASSWORD']
@@ -61,30 +63,67 @@ async def copy(reader, writer):
         writer.close()
 
 
-async def serve(client_reader, client_writer, source):
+async def received(sock, size):
+    """Reads exactly size bytes from a raw socket and nothing beyond, so that a TLS handshake that follows
+    stays in the socket for the TLS layer."""
+    data = b''
+    while len(data) < size:
+        chunk = await asyncio.get_running_loop().sock_recv(sock, size - len(data))
+        if not chunk:
+            raise ConnectionError
+        data += chunk
+    return data
+
+
+async def streams(sock, tls=None):
+    loop = asyncio.get_running_loop()
+    reader = asyncio.StreamReader()
+    protocol = asyncio.StreamReaderProtocol(reader)
+    transport, _ = await loop.connect_accepted_socket(lambda: protocol, sock, ssl=tls)
+    return reader, asyncio.StreamWriter(transport, protocol, reader, loop)
+
+
+async def serve(client, source, tls):
+    loop = asyncio.get_running_loop()
     sock = socket.socket()
     sock.bind((source, 0))
     sock.setblocking(False)
     try:
-        await asyncio.get_running_loop().sock_connect(sock, ('127.0.0.1', 3306))
+        await loop.sock_connect(sock, ('127.0.0.1', 3306))
         server_reader, server_writer = await asyncio.open_connection(sock=sock)
         header, greeting = await packet(server_reader)
-        client_writer.write(header + greeting)
-        header, answer = await packet(client_reader)
+        await loop.sock_sendall(client, header + greeting)
+        header = await received(client, 4)
+        answer = await received(client, int.from_bytes(header[:3], 'little'))
         caps = int.from_bytes(answer[:4], 'little')
-        if not (caps & CLIENT_SSL and len(answer) == 32):
-            answer = rewrite(answer, salt_of(greeting))
-        server_writer.write(header + answer)
+        if caps & CLIENT_SSL and len(answer) == 32:
+            server_writer.write(header + answer)
+            await server_writer.drain()
+            insecure = ssl.create_default_context()
+            insecure.check_hostname, insecure.verify_mode = False, ssl.CERT_NONE
+            await server_writer.start_tls(insecure)
+            client_reader, client_writer = await streams(client, tls)
+            header, answer = await packet(client_reader)
+        else:
+            client_reader, client_writer = await streams(client)
+        server_writer.write(header + rewrite(answer, salt_of(greeting)))
         await asyncio.gather(copy(client_reader, server_writer), copy(server_reader, client_writer))
-    except (ConnectionError, asyncio.IncompleteReadError, ValueError, IndexError):
-        client_writer.close()
+    except (ConnectionError, asyncio.IncompleteReadError, ValueError, IndexError, ssl.SSLError):
+        client.close()
 
 
-async def main(listen, source):
-    server = await asyncio.start_server(lambda r, w: serve(r, w, source), listen, 3306)
-    async with server:
-        await server.serve_forever()
+async def main(listen, source, cert, key):
+    tls = ssl.create_default_context(ssl.Purpose.CLIENT_AUTH)
+    tls.load_cert_chain(cert, key)
+    listener = socket.create_server((listen, 3306))
+    listener.setblocking(False)
+    tasks = set()
+    while True:
+        client, _ = await asyncio.get_running_loop().sock_accept(listener)
+        task = asyncio.create_task(serve(client, source, tls))
+        tasks.add(task)
+        task.add_done_callback(tasks.discard)
 
 
 if __name__ == '__main__':
-    asyncio.run(main(sys.argv[1], sys.argv[2]))
+    asyncio.run(main(*sys.argv[1:5]))

@@ -3,7 +3,8 @@
 # - the MySQL servers (live results, local ones) -> MariaDB on port 3306 of the loopback addresses below, data under .run/mariadb,
 #   with TLS (self-signed), lower_case_table_names=1, no strict mode, LOCAL INFILE allowed;
 #   accounts take exactly the user names and passwords that the code writes;
-# - the FTP servers -> pyftpdlib on 127.0.0.1:21 serving .run/ftp to the code's FTP user;
+# - the FTP servers -> pyftpdlib on 127.0.0.1:21 serving .run/ftp to the code's FTP user, with TLS on a
+#   self-signed certificate for the FTP host names that Mono's trust store of this user takes;
 # - the host names of the code's connection strings and FTP URLs -> loopback addresses in /etc/hosts.
 # MySql.Data follows at most one authentication switch, so one MariaDB account takes at most two
 # passwords: each host name gets its own loopback address (added to lo) and root account there, with the
@@ -80,7 +81,7 @@ sql EP0001 < "$here/ep0001.sql"
 # ---- the relay for results.example ----
 read -r _ relayip _ <<< "$(grep ' relay$' <<< "$hosts")"
 if ! (exec 3<>"/dev/tcp/$relayip/3306") 2>/dev/null; then
-  /usr/bin/python3 "$here/mysqlproxy.py" "$relayip" 127.0.0.6 >"$run/mysqlproxy.log" 2>&1 &
+  /usr/bin/python3 "$here/mysqlproxy.py" "$relayip" 127.0.0.6 "$db/cert.pem" "$db/key.pem" >"$run/mysqlproxy.log" 2>&1 &
   for _ in $(seq 40); do (exec 3<>"/dev/tcp/$relayip/3306") 2>/dev/null && break; sleep 0.25; done
 fi
 
@@ -92,8 +93,14 @@ if [ ! -f "$dir/mysql-8.0.28-winx64.zip" ]; then
   : > "$run/zip/mysql-8.0.28-winx64/bin/mysqld.exe"
   (cd "$run/zip" && zip -qr "$dir/mysql-8.0.28-winx64.zip" mysql-8.0.28-winx64)
 fi
+if [ ! -f "$run/ftp-cert.pem" ]; then
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=FTP stand-in" \
+    -addext "subjectAltName=DNS:downloads.example,DNS:live-server.example" \
+    -keyout "$run/ftp-key.pem" -out "$run/ftp-cert.pem" >/dev/null 2>&1
+  cert-sync --user "$run/ftp-cert.pem" >/dev/null
+fi
 if ! (exec 3<>/dev/tcp/127.0.0.1/21) 2>/dev/null; then
-  /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p 21 -w -d "$ftp" -u administrator -P '<FTP_PASSWORD>' >"$run/ftp.log" 2>&1 &
+  /usr/bin/python3 "$here/ftpserver.py" 127.0.0.1 21 "$ftp" administrator '<FTP_PASSWORD>' "$run/ftp-cert.pem" "$run/ftp-key.pem" >"$run/ftp.log" 2>&1 &
   for _ in $(seq 40); do (exec 3<>/dev/tcp/127.0.0.1/21) 2>/dev/null && break; sleep 0.25; done
 fi
 echo "stand-in services up: MariaDB port 3306 on ${addresses#,}, FTP 127.0.0.1:21"

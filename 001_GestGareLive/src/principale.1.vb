@@ -119,7 +119,7 @@ Partial Public Class principale
         Dim inizio As DateTime
         inizio = Now()
         Dim connStringMysql As String
-        connStringMysql = "server=results-db.example;database=" & codicelicenza & ";user id=root;password=DB_PASSWORD;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        connStringMysql = "server=results-db.example;database=" & codicelicenza & ";user id=root;password=DB_PASSWORD;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
         Dim MySqlConn As New MySqlConnection(connStringMysql)
         Try
             Dim dataSet As New DataSet
@@ -221,7 +221,7 @@ Partial Public Class principale
     Private Sub leggi_ep0001_mysql()
         Dim ConnectionString As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase
         Dim myOleDbConnection As New OleDb.OleDbConnection(ConnectionString)
-        Dim ConnectionStringSQL As String = "server=results-host.example;database=" & codicelicenza & ";user id=root;password=<password>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        Dim ConnectionStringSQL As String = "server=results-host.example;database=" & codicelicenza & ";user id=root;password=<password>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         Dim myConnectionSQL As New MySqlConnection(ConnectionStringSQL)
         Dim GloProgressivoStringSQL As String = "server=localhost;database=EP0001;user id=epuser;password=<password>;port=3306;SslMode=none;UseCompression=True"
         Dim myConnectionEPSQL As New MySqlConnection(GloProgressivoStringSQL)

@@ -24,7 +24,7 @@ Partial Public Class principale
         elaborazione.Text = "Importazione risultati ..."
 
         Dim stringaconnessione As String
-        stringaconnessione = "server=results.example;database=" & codicelicenza & ";user id=root;password=YOUR_DB_PASSWORD;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        stringaconnessione = "server=results.example;database=" & codicelicenza & ";user id=root;password=YOUR_DB_PASSWORD;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
 
         Dim ConnessioneMysql As MySqlConnection = New MySqlConnection(stringaconnessione)
 

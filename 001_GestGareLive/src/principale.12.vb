@@ -29,7 +29,7 @@ Partial Public Class principale
         inizio = Now
 
         elaborazione.Text = "Importazione risultati ..."
-        Dim stringaconnessione As String = "server=results-server.example;database=" & codicelicenza & ";user id=root;password=YOUR_PASSWORD;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        Dim stringaconnessione As String = "server=results-server.example;database=" & codicelicenza & ";user id=root;password=YOUR_PASSWORD;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         Dim cn1 As MySqlConnection = New MySqlConnection(stringaconnessione)
 
         Dim progressivo As Long

@@ -355,11 +355,12 @@ Partial Public Class principale
 
                         'CARICAMENTO FILE Ordine DI TIRO SU FTP DI GESTGARE-LIVE
                         Dim requestx As FtpWebRequest = DirectCast(FtpWebRequest.Create("ftp://live-server.example/liveresults/odt/" + ofipdf), FtpWebRequest)
-                        Dim connection_string As String = "server=" & "live-server.example" & ";" + "database=impostazioni;user id=root;password=<DB_PASSWORD>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+                        Dim connection_string As String = "server=" & "live-server.example" & ";" + "database=impostazioni;user id=root;password=<DB_PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
                         Dim conn As New MySqlConnection(connection_string)
                         Try
                             requestx.Method = WebRequestMethods.Ftp.UploadFile
                             requestx.Credentials = New NetworkCredential("administrator", "<FTP_PASSWORD>")
+                            requestx.EnableSsl = True
                             Dim buffer As Byte() = File.ReadAllBytes(ofipdf)
 
                             requestx.ContentLength = buffer.Length

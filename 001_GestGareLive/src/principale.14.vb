@@ -21,7 +21,7 @@ Partial Public Class principale
 
         Dim myOleDbConnection As OleDbConnection = New OleDbConnection(ConnectionString)
 
-        Dim ConnectionStringSQL As String = "server=results-host.example;database=" & codicelicenza & ";user id=root;password=<password>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        Dim ConnectionStringSQL As String = "server=results-host.example;database=" & codicelicenza & ";user id=root;password=<password>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         Dim myConnectionSQL As New MySqlConnection(ConnectionStringSQL)
         Dim tempo_elaborazione As Date
         tempo_elaborazione = Now
@@ -322,7 +322,7 @@ Partial Public Class principale
     Private Sub controlla_iscrizioni()
         elaborazione.Text = "Controllo iscrizioni gara in corso..."
         Application.DoEvents()
-        Dim sConnectionStringstd As String = "server=results-host.example;database=" & codicelicenza & ";user id=root;password=<password>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        Dim sConnectionStringstd As String = "server=results-host.example;database=" & codicelicenza & ";user id=root;password=<password>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         Dim myConnectionstd As New MySqlConnection(sConnectionStringstd)
 
         Try

@@ -9,7 +9,7 @@ Partial Public Class principale
     ''' </summary>
     Private Sub controllo_lucchetto()
         elaborazione.Text = "Controllo iscrizioni gara in corso..."
-        Dim conn_str_centrale As String = "server=dbserver.example;database=impostazioni;user id=root;password=<DB_PASSWORD>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        Dim conn_str_centrale As String = "server=dbserver.example;database=impostazioni;user id=root;password=<DB_PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         Dim conn_centrale = New MySql.Data.MySqlClient.MySqlConnection(conn_str_centrale)
         Try
 
@@ -235,7 +235,7 @@ Partial Public Class principale
             If MsgBox("ATTENZIONE - PROCESSO IRREVERSIBILE! Sei sicuro di voler continuare? Anno Gara: " & anno & ", Numero Gara: " & gara, MsgBoxStyle.YesNo, "ATTENZIONE") = MsgBoxResult.Yes Then
 
                 ' Each society has its own database, named by its licence code.
-                Dim conn_str_locale As String = "server=dbserver.example;database=" & generale.codicelicenza & ";user id=root;password=<DB_PASSWORD>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+                Dim conn_str_locale As String = "server=dbserver.example;database=" & generale.codicelicenza & ";user id=root;password=<DB_PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
                 Dim conn_locale = New MySql.Data.MySqlClient.MySqlConnection(conn_str_locale)
 
                 conn_locale.Open()

@@ -25,7 +25,7 @@ Partial Public Class principale
         Dim connect As String
         ' With pooling off, each Open creates a new physical connection to the schema named by
         ' codicelicenza.
-        connect = "server=db.example;database=" & codicelicenza & ";user id=root;password=YOUR_DB_PASSWORD;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        connect = "server=db.example;database=" & codicelicenza & ";user id=root;password=YOUR_DB_PASSWORD;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         Dim con As New Mysqlconnection(connect)
         Dim comando As Mysqlcommand
         Dim Apersocomp As String
@@ -314,7 +314,7 @@ Partial Public Class principale
         elaborazione.Text = "Lettura elfipa.txt"
 
         Dim connect As String
-        connect = "server=db.example;database=" & codicelicenza & ";user id=root;password=YOUR_DB_PASSWORD;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        connect = "server=db.example;database=" & codicelicenza & ";user id=root;password=YOUR_DB_PASSWORD;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         Dim con As New MysqlConnection(connect)
         Dim cmd As MySqlCommand
 

@@ -22,7 +22,7 @@ Partial Public Class principale
         elaborazione.Text = "Lettura elfipa.txt"
         ' The database name is codicelicenza, so it must be set before this runs. With pooling
         ' off, every Open makes a new physical connection.
-        localproviderstringMySql = "server=db-server.example" & ";database=" & codicelicenza & ";user id=root;password=<DB_PASSWORD>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        localproviderstringMySql = "server=db-server.example" & ";database=" & codicelicenza & ";user id=root;password=<DB_PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         MyConnMySQL = New MySqlConnection(localproviderstringMySql)
         Try
 
@@ -429,7 +429,7 @@ Partial Public Class principale
         elaborazione.Text = "Aggiornamento stato batteria "
         Application.DoEvents()
 
-        localproviderstringMySql = "server=db-server.example" & ";database=" & codicelicenza & ";user id=root;password=<DB_PASSWORD>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        localproviderstringMySql = "server=db-server.example" & ";database=" & codicelicenza & ";user id=root;password=<DB_PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         MyConnMySQL = New MySqlConnection(localproviderstringMySql)
         Try
 
@@ -594,7 +594,7 @@ Partial Public Class principale
         Dim localproviderstringMySql As String
         Dim MyConnMySQL As MySqlConnection
 
-        localproviderstringMySql = "server=db-server.example" & ";database=" & codicelicenza & ";user id=root;password=<DB_PASSWORD>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        localproviderstringMySql = "server=db-server.example" & ";database=" & codicelicenza & ";user id=root;password=<DB_PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         MyConnMySQL = New MySqlConnection(localproviderstringMySql)
         Try
 

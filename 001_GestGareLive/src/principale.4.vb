@@ -16,7 +16,7 @@ Partial Public Class principale
                 Dim dataaggiornamento As String
                 dataaggiornamento = AES_Decrypt(impostazioni(1), "<AES_KEY>")
                 versione.Text = "GestGare Live Update Results - Versione " & versioneprogramma & " del " & dataaggiornamento
-                Dim connstring As String = "server=db.results.example;database=impostazioni;user id=root;password=<PASSWORD>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+                Dim connstring As String = "server=db.results.example;database=impostazioni;user id=root;password=<PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
                 Dim conn As MySqlConnection = New MySqlConnection(connstring)
                 Dim reader As MySqlDataReader
                 Try
@@ -42,7 +42,7 @@ Partial Public Class principale
                 End Try
                 conn.Close()
             Else
-                Dim connstring As String = "server=db.results.example;database=impostazioni;user id=root;password=<PASSWORD>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+                Dim connstring As String = "server=db.results.example;database=impostazioni;user id=root;password=<PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
                 Dim conn As MySqlConnection = New MySqlConnection(connstring)
                 Dim reader As MySqlDataReader
                 Try
@@ -109,7 +109,7 @@ Partial Public Class principale
 
     Private Sub CheckIDShootingData()
         Try
-            Dim connstring As String = "server=db.results.example;database=" & codicelicenza & ";user id=root;password=<PASSWORD>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+            Dim connstring As String = "server=db.results.example;database=" & codicelicenza & ";user id=root;password=<PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
             Dim conn As MySqlConnection = New MySqlConnection(connstring)
             Dim query As String
             conn.Open()
@@ -256,7 +256,7 @@ Partial Public Class principale
 
     Private Sub ControllaDoppiettoPC()
         Try
-            Dim connstring As String = "server=db.results.example;database=" & codicelicenza & ";user id=root;password=<PASSWORD>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+            Dim connstring As String = "server=db.results.example;database=" & codicelicenza & ";user id=root;password=<PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
             Dim conn As MySqlConnection = New MySqlConnection(connstring)
             Dim query As String
             conn.Open()
@@ -281,7 +281,7 @@ Partial Public Class principale
 
     Private Sub ControllaEsistenzaTabellaPremi()
         Try
-            Dim connstring As String = "server=db.results.example;database=" & codicelicenza & ";user id=root;password=<PASSWORD>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+            Dim connstring As String = "server=db.results.example;database=" & codicelicenza & ";user id=root;password=<PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
             Dim conn As MySqlConnection = New MySqlConnection(connstring)
             Dim query As String
             conn.Open()
@@ -342,7 +342,7 @@ Partial Public Class principale
 
     Public Function leggi_aggiorna_visualizzazione_orari()
         Try
-            Dim connstring As String = "server=db.results.example;database=impostazioni;user id=root;password=<PASSWORD>;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+            Dim connstring As String = "server=db.results.example;database=impostazioni;user id=root;password=<PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
             Dim conn As MySqlConnection = New MySqlConnection(connstring)
             conn.Open()
             Dim query As String

@@ -21,7 +21,7 @@ Partial Public Class principale
         Dim datipresenti As Boolean
         ' The target database is named by codicelicenza. With pooling off, every Open makes a new
         ' physical connection.
-        Dim conndata As String = "server=db.example;database=" & codicelicenza & ";user id=root;password=YOUR_PASSWORD;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        Dim conndata As String = "server=db.example;database=" & codicelicenza & ";user id=root;password=YOUR_PASSWORD;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         Dim mysql_conn As New MySqlConnection(conndata)
         Dim parametri As New List(Of MySqlParameter)
         Try
@@ -201,7 +201,7 @@ Partial Public Class principale
         Dim connessione As OleDbConnection = connetti
         Dim ssql As String
 
-        Dim conndata As String = "server=db.example;database=impostazioni;user id=root;password=YOUR_PASSWORD;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        Dim conndata As String = "server=db.example;database=impostazioni;user id=root;password=YOUR_PASSWORD;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         Dim mysql_conn As New MySqlConnection(conndata)
         Try
             ssql = "select * from Anagra"

@@ -23,7 +23,7 @@ Partial Public Class principale
         ' allowLoadLocalInfile=True is what lets the client send the files in the LOAD DATA LOCAL
         ' INFILE statements below. With POOLING=FALSE, Close ends the physical connection. The
         ' database name is codicelicenza.
-        connStringMysql = "server=results-db.example;database=" & codicelicenza & ";user id=root;password=DB_PASSWORD;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        connStringMysql = "server=results-db.example;database=" & codicelicenza & ";user id=root;password=DB_PASSWORD;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
         Dim MySqlConn As New MySqlConnection(connStringMysql)
         Try
             Dim dataSet As New DataSet
@@ -288,7 +288,7 @@ Partial Public Class principale
         Dim inizio As DateTime
         inizio = Now()
         Dim connStringMysql As String
-        connStringMysql = "server=results-db.example;database=" & codicelicenza & ";user id=root;password=DB_PASSWORD;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        connStringMysql = "server=results-db.example;database=" & codicelicenza & ";user id=root;password=DB_PASSWORD;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         Dim MySqlConn As New MySqlConnection(connStringMysql)
         Dim dataSet As DataSet
         Dim dataAdapter As System.Data.OleDb.OleDbDataAdapter
@@ -395,7 +395,7 @@ Partial Public Class principale
     Private Sub recupera_piattelli()
         Try
             Dim connStringMysql As String
-            connStringMysql = "server=results-db.example;database=" & codicelicenza & ";user id=root;password=DB_PASSWORD;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+            connStringMysql = "server=results-db.example;database=" & codicelicenza & ";user id=root;password=DB_PASSWORD;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
             Dim MySqlConn As New MySqlConnection(connStringMysql)
             Dim xSelect As String
             xSelect = "SELECT risultatitestata.anno, risultatitestata.gara, risultatiriga.progressivo, risultatiriga.progressivoiscr, risultatiriga.Reiscrizione, risultatiriga.Posizione, " & _

@@ -24,7 +24,7 @@ Partial Public Class principale
         elaborazione.Text = "Importazione risultati ..."
         System.Windows.Forms.Application.DoEvents()
 
-        Dim conn As String = "server=results-db.example;database=" & codicelicenza & ";user id=root;password=YOUR_DB_PASSWORD;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        Dim conn As String = "server=results-db.example;database=" & codicelicenza & ";user id=root;password=YOUR_DB_PASSWORD;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         Dim connMysql As New MySqlConnection(conn)
 
         Try

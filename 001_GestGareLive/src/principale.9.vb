@@ -23,7 +23,7 @@ Partial Public Class principale
         Dim datainizio As Date = Now
         elaborazione.Text = "Importazione risultati ..."
         ' The live database name is the licence code, so each licence writes to its own schema.
-        Dim StringConnectionLive As String = "server=results.example;database=" & codicelicenza & ";user id=root;password=YOUR_PASSWORD;port=3306;SslMode=none;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
+        Dim StringConnectionLive As String = "server=results.example;database=" & codicelicenza & ";user id=root;password=YOUR_PASSWORD;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         Dim connessioneLive As New MySqlConnection(StringConnectionLive)
         Try
             ' The column order in this query is load-bearing. Indexes 0-13 are read by position

@@ -25,7 +25,7 @@ namespace DemoButtons
             string DestinationFilePath = Application.StartupPath + "/mysql_" + DateTime.Now.ToString("yyyyMMdd_HHmmss") + ".zip";
             messaggio.Text = "Download MySQL in corso, attendere prego...";
             Application.DoEvents();
-            using (WebClient wc = new WebClient())
+            using (WebClient wc = new WebClientTls())
             {
                 wc.Credentials = new NetworkCredential("administrator", "<FTP_PASSWORD>");
                 try
@@ -228,6 +228,17 @@ namespace DemoButtons
             Console.WriteLine("error>>" + (String.IsNullOrEmpty(error) ? "(none)" : error));
             Console.WriteLine("ExitCode: " + ExitCode.ToString(), "ExecuteCommand");
             process.Close();
+        }
+
+        // WebClient that asks the FTP server for TLS (AUTH TLS) before the login.
+        class WebClientTls : WebClient
+        {
+            protected override WebRequest GetWebRequest(Uri address)
+            {
+                FtpWebRequest request = (FtpWebRequest)base.GetWebRequest(address);
+                request.EnableSsl = true;
+                return request;
+            }
         }
 
     }
