@@ -1,6 +1,6 @@
 // STAND-IN for the Windows service manager (System.ServiceProcess.ServiceController throws under Mono):
-// the members DownloadMySQL calls. Start marks the named service running for this process;
-// WaitForStatus returns once the status is reached and throws on timeout.
+// the members DownloadMySQL calls. Start marks the named service running for this process, and throws,
+// as Windows does, when it already runs; WaitForStatus returns once the status is reached and throws on timeout.
 using System.Collections.Generic;
 using System.Threading;
 
@@ -27,7 +27,12 @@ namespace System.ServiceProcess
 
         public void Start()
         {
-            lock (services) services[ServiceName] = ServiceControllerStatus.Running;
+            lock (services)
+            {
+                if (Status == ServiceControllerStatus.Running)
+                    throw new InvalidOperationException("Cannot start service " + ServiceName + " on computer '.'.");
+                services[ServiceName] = ServiceControllerStatus.Running;
+            }
         }
 
         public void WaitForStatus(ServiceControllerStatus desiredStatus, TimeSpan timeout)

@@ -38,8 +38,8 @@ namespace DemoButtons
                 {
                     messaggio.Text = "Errore: " + ex.Message;
                     Application.DoEvents();
+                    return;
                 }
-                finally
                 {
 
                     messaggio.Text = "Download terminato. Decomprimo il file, attendere prego...";
@@ -47,10 +47,12 @@ namespace DemoButtons
                     string fileZipPath = DestinationFilePath;
                     string newPath = Application.StartupPath + "/MySql_Zip";
 
+                    // A folder left by an earlier installation already holds the files.
                     if (!Directory.Exists(newPath))
+                    {
                         Directory.CreateDirectory(newPath);
-
-                    ZipFile.ExtractToDirectory(fileZipPath, newPath);
+                        ZipFile.ExtractToDirectory(fileZipPath, newPath);
+                    }
                     messaggio.Text = "File Decompresso, inizio installazione. Attendere prego";
                     Application.DoEvents();
 
@@ -71,20 +73,24 @@ namespace DemoButtons
                     {
                         _ = MessageBox.Show("Errore Installazione Step 2 " + ex2.Message);
                     }
-                    ServiceController sc = new ServiceController();
-                    sc.MachineName = Environment.MachineName;
-                    sc.ServiceName = "MySQL";
-                    sc.Start();
-                    ServiceController controller = new ServiceController
-                        {ServiceName = "MySQL"};
                     try
                     {
-                        controller.Start();
+                        // A service already started (by an earlier installation or by sc) is not started again.
+                        ServiceController sc = new ServiceController();
+                        sc.MachineName = Environment.MachineName;
+                        sc.ServiceName = "MySQL";
+                        if (sc.Status == ServiceControllerStatus.Stopped)
+                            sc.Start();
+                        ServiceController controller = new ServiceController
+                            {ServiceName = "MySQL"};
+                        if (controller.Status == ServiceControllerStatus.Stopped)
+                            controller.Start();
                         
                         controller.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(10));
                     }
-                    catch (Exception)
+                    catch (Exception ex3)
                     {
+                        _ = MessageBox.Show("Errore avvio servizio MySQL " + ex3.Message);
                     }
 
                     // INZIO SCRIPT MYSQL
@@ -125,6 +131,7 @@ namespace DemoButtons
                     {
                         MessageBox.Show(ex.Message);
                     }
+                    conn1.Close();
                     IniFile iniFile = new IniFile("premisetup.ini");
 
                     string ip = AES_Encrypt("localhost", "<AES_PASSPHRASE>");
@@ -215,12 +222,13 @@ namespace DemoButtons
             ProcessInfo.RedirectStandardOutput = true;
 
             process = Process.Start(ProcessInfo);
-            process.WaitForExit();
 
             // *** Read the streams ***
-            // Warning: This approach can lead to deadlocks
+            // Both are read while the process runs, so that neither pipe fills up and stops it.
+            var errore = process.StandardError.ReadToEndAsync();
             string output = process.StandardOutput.ReadToEnd();
-            string error = process.StandardError.ReadToEnd();
+            string error = errore.Result;
+            process.WaitForExit();
 
             ExitCode = process.ExitCode;
 

@@ -48,12 +48,26 @@ public class DialoghiTests
         Assert.Equal("localhost", DownloadMySQL.AES_Decrypt(ini.Read("IP", "Generale"), Chiave));
         Assert.Equal("3306", DownloadMySQL.AES_Decrypt(ini.Read("Porta", "Generale"), Chiave));
 
-        // A second installation finds the schema: no CREATE USER, so no error beyond the two Windows steps.
-        Directory.Delete(zip, true);
+        // A second installation finds the files, the running service and the schema: no error beyond the two Windows steps.
         messaggi = Finestre.Clicca(new DownloadMySQL(), "button1");
         Assert.Equal(3, messaggi.Count);
         Assert.StartsWith("Errore Installazione Step 2", messaggi[1]);
         Assert.Equal("Procedura completata", messaggi[2]);
+
+        // An archive missing on the server ends the installation at the download, with its error shown.
+        string archivio = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../.run/ftp/FennotroLocale/PGM di Servizio (DA INSTALLARE SOTTO SUPERVISIONE IXBELIX)/mysql-8.0.28-winx64.zip"));
+        File.Move(archivio, archivio + ".via");
+        var finestra = new DownloadMySQL();
+        try
+        {
+            messaggi = Finestre.Clicca(finestra, "button1");
+        }
+        finally
+        {
+            File.Move(archivio + ".via", archivio);
+        }
+        Assert.Empty(messaggi);
+        Assert.StartsWith("Errore: ", Finestre.Controllo<Label>(finestra, "messaggio").Text);
     }
 
     [Fact]
