@@ -84,7 +84,7 @@ Module generale
 
             AES.Key = key : AES.Mode = CipherMode.ECB
             Dim DESEncrypter As ICryptoTransform = AES.CreateEncryptor
-            Dim Buffer As Byte() = System.Text.ASCIIEncoding.ASCII.GetBytes(input)
+            Dim Buffer As Byte() = System.Text.Encoding.UTF8.GetBytes(input)
             hash = System.Convert.ToBase64String(DESEncrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
 
 
@@ -117,7 +117,7 @@ Module generale
             AES.Key = key : AES.Mode = CipherMode.ECB
             Dim DESDecrypter As ICryptoTransform = AES.CreateDecryptor
             Dim Buffer As Byte() = Convert.FromBase64String(input)
-            decrypted = System.Text.ASCIIEncoding.ASCII.GetString(DESDecrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
+            decrypted = System.Text.Encoding.UTF8.GetString(DESDecrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
 
         Catch ex As System.Exception
 

@@ -121,6 +121,7 @@ Partial Public Class principale
         Dim connStringMysql As String
         connStringMysql = "server=results-db.example;database=" & codicelicenza & ";user id=root;password=DB_PASSWORD;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
         Dim MySqlConn As New MySqlConnection(connStringMysql)
+        Dim MyFileTestata As FileStream = Nothing, MyFileRiga As FileStream = Nothing
         Try
             Dim dataSet As New DataSet
             Dim dataAdapter As New System.Data.OleDb.OleDbDataAdapter
@@ -146,8 +147,8 @@ Partial Public Class principale
                 gara = 0
                 Dim nomefileTestata As String = Application.StartupPath & "/csv/classifichetestata" & Now().ToString.Replace("/", " ").Replace(":", " ") & ".csv"
                 Dim NomeFile2 As String = Application.StartupPath & "/csv/classificheriga" & Now().ToString.Replace("/", " ").Replace(":", " ") & ".csv"
-                Dim MyFileTestata As FileStream = File.Create(nomefileTestata)
-                Dim MyFileRiga As FileStream = File.Create(NomeFile2)
+                MyFileTestata = File.Create(nomefileTestata)
+                MyFileRiga = File.Create(NomeFile2)
                 For i As Integer = 0 To dataSet.Tables(0).Rows.Count - 1
                     Dim r As DataRow = dataSet.Tables(0).Rows(i)
                     If Val(r(0)) <> anno Or Val(r(1)) <> gara Then
@@ -210,6 +211,8 @@ Partial Public Class principale
             riga.SubItems.Add("ERROR  - " & ex.Message)
             elaborazioni.Items.Add(riga)
             scrivilogerrori(elaborazioni.Items.Item(elaborazioni.Items.Count - 1).Text, elaborazioni.Items.Item(elaborazioni.Items.Count - 1).SubItems(1).Text, elaborazioni.Items.Item(elaborazioni.Items.Count - 1).SubItems(2).Text, elaborazioni.Items.Item(elaborazioni.Items.Count - 1).SubItems(3).Text)
+            If MyFileTestata IsNot Nothing Then MyFileTestata.Close()
+            If MyFileRiga IsNot Nothing Then MyFileRiga.Close()
         End Try
         If MySqlConn.State = ConnectionState.Open Then MySqlConn.Close()
     End Sub
@@ -257,6 +260,7 @@ Partial Public Class principale
                     Dim GloDisciplina As String = nomi.Rows(0)("Disc").ToString
                     For pos = 1 To 6
                         Dim Pettorale As Integer = 0
+                        GloMaxCampo = 0
                         If nomi.Rows(0)("Pettorale" & pos.ToString).ToString.Trim <> "" Then Pettorale = nomi.Rows(0)("Pettorale" & pos.ToString)
                         If Pettorale = 0 Then Continue For
                         Dim GloRisPrec As Integer = 0
@@ -289,7 +293,8 @@ Partial Public Class principale
                             GloResult = GloResult & GloPiatt
                         Next
                         If GloResult.Trim = "" Then Continue For
-                        Dim datestata As New MySqlDataAdapter("Select progressivo From risultatitestata where Anno = " & Now.Date.Year.ToString & " and Gara = @Gara and Giorno = @Giorno and campo = @Campo and Batteria = @Batteria and Serie = @Serie", myConnectionSQL)
+                        Dim datestata As New MySqlDataAdapter("Select progressivo From risultatitestata where Anno = @Anno and Gara = @Gara and Giorno = @Giorno and campo = @Campo and Batteria = @Batteria and Serie = @Serie", myConnectionSQL)
+                        datestata.SelectCommand.Parameters.AddWithValue("@Anno", dataSet.Tables(0).Rows(riga)(0))
                         datestata.SelectCommand.Parameters.AddWithValue("@Gara", dataSet.Tables(0).Rows(riga)(1))
                         datestata.SelectCommand.Parameters.AddWithValue("@Giorno", batteria(2))
                         datestata.SelectCommand.Parameters.AddWithValue("@Campo", nomi.Rows(0)("N_Campo"))

@@ -74,6 +74,7 @@ Partial Public Class principale
                 ConnessioneMysql.Open()
                 Dim valuesMySql As String = "", updateMySql As String = "", replaceMySql As String = ""
                 Dim parametriMySql As New List(Of MySqlParameter)
+                Dim aggiornamenti As New List(Of OleDbCommand)
                 Dim testo, campodelete As String
                 Dim Orario As String = ""
 
@@ -152,7 +153,7 @@ Partial Public Class principale
                         query = query & ")"
                         commmysql.CommandText = query
                         commmysql.ExecuteNonQuery()
-                        query = "Select progressivo from risultatitestata order by Progressivo DESC limit 0,1"
+                        query = "Select LAST_INSERT_ID()"
                         Dim comm2b As New MySqlDataAdapter
                         comm2b.SelectCommand = New MySqlCommand(query, ConnessioneMysql)
                         Dim mydatat2 As New DataTable
@@ -292,7 +293,7 @@ Partial Public Class principale
                     comm2.Parameters.AddWithValue("@Batteria", dataSet2.Tables(0).Rows(conta)(5))
                     comm2.Parameters.AddWithValue("@Serie", dataSet2.Tables(0).Rows(conta)(7))
                     comm2.Parameters.AddWithValue("@Squadra", dataSet2.Tables(0).Rows(conta)(9))
-                    comm2.ExecuteNonQuery()
+                    aggiornamenti.Add(comm2)
                 Next conta
                 updateMySql = " ON DUPLICATE KEY UPDATE "
                 updateMySql = updateMySql & " Progressivo = values(progressivo) , ProgressivoIscr = values(progressivoiscr), Reiscrizione = values(reiscrizione) , "
@@ -308,6 +309,10 @@ Partial Public Class principale
                 Dim commmysql2 As New MySqlCommand(testo, ConnessioneMysql)
                 commmysql2.Parameters.AddRange(parametriMySql.ToArray())
                 commmysql2.ExecuteNonQuery()
+                ' The squads are marked as sent only once their rows are stored, so a failed upload is sent again.
+                For Each aggiornamento As OleDbCommand In aggiornamenti
+                    aggiornamento.ExecuteNonQuery()
+                Next
             End If
         Catch e As Exception
             Dim elemento As New ListViewItem
@@ -318,6 +323,7 @@ Partial Public Class principale
             elaborazioni.Items.Add(elemento)
             scrivilogerrori(elaborazioni.Items.Item(elaborazioni.Items.Count - 1).Text, CDate(elaborazioni.Items.Item(elaborazioni.Items.Count - 1).SubItems(1).Text), elaborazioni.Items.Item(elaborazioni.Items.Count - 1).SubItems(2).Text, elaborazioni.Items.Item(elaborazioni.Items.Count - 1).SubItems(3).Text)
             ConnessioneRemota.Close()
+            If ConnessioneMysql.State = ConnectionState.Open Then ConnessioneMysql.Close()
             Exit Sub
         End Try
 

@@ -37,7 +37,7 @@ Partial Public Class principale
             sql = "select programma.anno, programma.gara, ((programma.data_inizio) + batterie.giorno - 1) as DataG, batterie.Giorno,  batterie.Campo, Batterie.batteria, Batterie.BatteriaInternet,
 batterie.Serie, batterie.Orario, batterie.Squadra, batterie.MatPom, batterie.GruppoFinaleISSF, iscrizioni.Progressivo, iscrizioni.reiscrizione, iscrizioni.N_Posizione1,
 iscrizioni.N_Posizione2, iscrizioni.N_Posizione3, iscrizioni.N_Posizione1, iscrizioni.Pettorale1,
-programma.piattelliserie, batterie.flag_stato,risultati.barrage, risultati.americano1 
+programma.piattelliserie, batterie.flag_stato,risultati.barrage, risultati.americano1, iscrizioni.Pettorale2, iscrizioni.Pettorale3 
 From programma, batterie, iscrizioni, risultati Where
 programma.Anno = batterie.anno And programma.Gara = batterie.gara And
 programma.Anno = iscrizioni.anno And programma.Gara = iscrizioni.gara And
@@ -80,6 +80,7 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
                 stringa_insert_riga = ""
 
                 Dim comandoinsert2 = New MySqlCommand
+                Dim aggiornamenti As New List(Of OleDbCommand)
 
                 Dim mm As String = Strings.Right("00" & Now.TimeOfDay.Hours.ToString, 2)
                 secondi = Strings.Right("00" & Now.TimeOfDay.Minutes.ToString, 2)
@@ -144,7 +145,7 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
                         comandoinsert.Parameters.AddWithValue("@gruppo", IIf(datasetaccess.Tables(0).Rows(conteggio).Item(11).ToString = "", "0", datasetaccess.Tables(0).Rows(conteggio).Item(11).ToString))
                         comandoinsert.ExecuteNonQuery()
 
-                        sql = "Select progressivo from risultatitestata order by Progressivo DESC limit 0,1"
+                        sql = "Select LAST_INSERT_ID()"
                         Dim MySqlDataAdapter = New MySqlDataAdapter
                         MySqlDataAdapter.SelectCommand = New MySqlCommand(sql, cnnlive)
                         datatableinsert = New DataTable
@@ -164,8 +165,8 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
                     Dim posizione As Integer = Val(datasetaccess.Tables(0).Rows(conteggio).Item(3))
 
                     stringa_insert_riga_values = stringa_insert_riga_values & "@pos" & conteggio.ToString & " , @pett" & conteggio.ToString & " , "
-                    comandoinsert2.Parameters.AddWithValue("@pos" & conteggio.ToString, datasetaccess.Tables(0).Rows(conteggio).Item("n_posizione1"))
-                    comandoinsert2.Parameters.AddWithValue("@pett" & conteggio.ToString, datasetaccess.Tables(0).Rows(conteggio).Item("pettorale1"))
+                    comandoinsert2.Parameters.AddWithValue("@pos" & conteggio.ToString, datasetaccess.Tables(0).Rows(conteggio).Item("n_posizione" & posizione))
+                    comandoinsert2.Parameters.AddWithValue("@pett" & conteggio.ToString, datasetaccess.Tables(0).Rows(conteggio).Item("pettorale" & posizione))
                     stringaflag = ""
                     If datasetaccess.Tables(0).Rows(conteggio).Item("serie").ToString = "A" Then
                         For indicebarrage = 1 To IIf(IsDBNull(datasetaccess.Tables(0).Rows(conteggio).Item("barrage")) = False, datasetaccess.Tables(0).Rows(conteggio).Item("barrage"), 0)
@@ -198,7 +199,7 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
                     comandoupdate.Parameters.AddWithValue("@batteria", datasetaccess.Tables(0).Rows(conteggio).Item(5))
                     comandoupdate.Parameters.AddWithValue("@serie", datasetaccess.Tables(0).Rows(conteggio).Item(7))
                     comandoupdate.Parameters.AddWithValue("@squadra", datasetaccess.Tables(0).Rows(conteggio).Item(9))
-                    comandoupdate.ExecuteNonQuery()
+                    aggiornamenti.Add(comandoupdate)
 
                 Next
 
@@ -216,6 +217,10 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
                 comandoinsert2.CommandText = stringafinale
                 comandoinsert2.Connection = cnnlive
                 comandoinsert2.ExecuteNonQuery()
+                ' The squads are marked as sent only once their rows are stored, so a failed upload is sent again.
+                For Each aggiornamento As OleDbCommand In aggiornamenti
+                    aggiornamento.ExecuteNonQuery()
+                Next
             End If
         Catch ex As Exception
             Dim item As New ListViewItem
@@ -227,6 +232,7 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
             elaborazioni.Items.Add(item)
             scrivilogerrori(elaborazioni.Items.Item(elaborazioni.Items.Count() - 1).Text, elaborazioni.Items.Item(elaborazioni.Items.Count() - 1).SubItems.Item(1).Text, elaborazioni.Items.Item(elaborazioni.Items.Count() - 1).SubItems.Item(2).Text, elaborazioni.Items.Item(elaborazioni.Items.Count() - 1).SubItems.Item(3).Text)
             cnnaccess.Close()
+            If cnnlive.State = ConnectionState.Open Then cnnlive.Close()
             Exit Sub
         End Try
         If cnnlive.State = ConnectionState.Open Then

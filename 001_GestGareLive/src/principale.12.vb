@@ -213,7 +213,7 @@ From programma, batterie, iscrizioni
 
                         cmd1.ExecuteNonQuery()
 
-                        Sql = "Select progressivo from risultatitestata order by Progressivo DESC limit 0,1"
+                        Sql = "Select LAST_INSERT_ID()"
                         Dim dataadapter3 As MySqlDataAdapter
 
                         dataadapter3 = New MySqlDataAdapter
@@ -289,7 +289,7 @@ From programma, batterie, iscrizioni
                             Console.WriteLine("Passo da qui")
                         End If
                         If tabella.Tables(0).Rows(i)("flag_stato").ToString.Trim = "2" Then
-                            If tabella.Tables(0).Rows(i)("serie").ToString.Trim <> "Z" And tabella.Tables(0).Rows(i)("serie").ToString.Trim <> "W" And tabella.Tables(0).Rows(i)("serie").ToString.Trim <> "C" And tabella.Tables(0).Rows(i)("serie").ToString.Trim <> "D" And tabella.Tables(0).Rows(i)("serie").ToString.Trim <> "E" And tabella.Tables(0).Rows(i)("serie").ToString.Trim <> "Z" Then
+                            If tabella.Tables(0).Rows(i)("serie").ToString.Trim <> "Z" And tabella.Tables(0).Rows(i)("serie").ToString.Trim <> "W" And tabella.Tables(0).Rows(i)("serie").ToString.Trim <> "C" And tabella.Tables(0).Rows(i)("serie").ToString.Trim <> "D" And tabella.Tables(0).Rows(i)("serie").ToString.Trim <> "E" And tabella.Tables(0).Rows(i)("serie").ToString.Trim <> "H" Then
                                 Sql = "select Serie" + tabella.Tables(0).Rows(i)("serie").ToString.Trim + "_1, Serie" + tabella.Tables(0).Rows(i)("serie").ToString.Trim + "_2, Buoni" + tabella.Tables(0).Rows(i)("serie").ToString.Trim + " from
                                     risultati where Anno = """ + tabella.Tables(0).Rows(i)(0).ToString + """ and "
                                 Sql = Sql + " Gara = " + tabella.Tables(0).Rows(i)(1).ToString + " and "
@@ -301,7 +301,7 @@ From programma, batterie, iscrizioni
                                 dataadapter.Fill(tabella, progressivo.ToString + " " + tabella.Tables(0).Rows(i)(12).ToString + " , " + tabella.Tables(0).Rows(i)(13).ToString)
                                 If tabella.Tables(progressivo.ToString + " " + tabella.Tables(0).Rows(i)(12).ToString + " , " + tabella.Tables(0).Rows(i)(13).ToString).Rows.Count > 0 Then
                                     serie_finale = tabella.Tables(progressivo.ToString + " " + tabella.Tables(0).Rows(i)(12).ToString + " , " + tabella.Tables(0).Rows(i)(13).ToString).Rows(0)(0).ToString.Trim
-                                    serie_finaleint = IIf(Not IsDBNull(tabella.Tables(progressivo.ToString + " " + tabella.Tables(0).Rows(i)(12).ToString + " , " + tabella.Tables(0).Rows(i)(13).ToString).Rows(0)(2).ToString.Trim), tabella.Tables(progressivo.ToString + " " + tabella.Tables(0).Rows(i)(12).ToString + " , " + tabella.Tables(0).Rows(i)(13).ToString).Rows(0)(2), 0)
+                                    serie_finaleint = IIf(Not IsDBNull(tabella.Tables(progressivo.ToString + " " + tabella.Tables(0).Rows(i)(12).ToString + " , " + tabella.Tables(0).Rows(i)(13).ToString).Rows(0)(2)), tabella.Tables(progressivo.ToString + " " + tabella.Tables(0).Rows(i)(12).ToString + " , " + tabella.Tables(0).Rows(i)(13).ToString).Rows(0)(2), 0)
                                 End If
                             ElseIf tabella.Tables(0).Rows(i)("serie").ToString.Trim <> "E" And tabella.Tables(0).Rows(i)("serie").ToString.Trim <> "H" Then
 
@@ -455,6 +455,7 @@ From programma, batterie, iscrizioni
             elaborazioni.Items.Add(item)
             scrivilogerrori(elaborazioni.Items(elaborazioni.Items.Count - 1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(2).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(3).Text)
             cn.Close()
+            If cn1.State = ConnectionState.Open Then cn1.Close()
             Exit Sub
         End Try
 

@@ -267,11 +267,11 @@ Partial Public Class principale
                                     Dim imageins As Image = New Image(ImageDataFactory.Create(logojourn))
                                     Dim cellsocietajournal As Cell = New Cell()
                                     If prima = True And k <> 0 Then
-                                        Dim cellnome0 As Cell = New Cell(1, (dt2.Columns.Count - 1) / 5 * 3).Add(New Paragraph("==============================").SetFontSize(8)).SetBorder(iText.Layout.Borders.Border.NO_BORDER)
+                                        Dim cellnome0 As Cell = New Cell(1, uu * 3).Add(New Paragraph("==============================").SetFontSize(8)).SetBorder(iText.Layout.Borders.Border.NO_BORDER)
                                         col3.AddCell(cellnome0)
-                                        Dim cellnome As Cell = New Cell(1, (dt2.Columns.Count - 1) / 5 * 3).Add(New Paragraph("Studio Esempio - GestGare Software per il tiro a volo").SetFontSize(8)).SetBorder(iText.Layout.Borders.Border.NO_BORDER)
+                                        Dim cellnome As Cell = New Cell(1, uu * 3).Add(New Paragraph("Studio Esempio - GestGare Software per il tiro a volo").SetFontSize(8)).SetBorder(iText.Layout.Borders.Border.NO_BORDER)
                                         col3.AddCell(cellnome)
-                                        Dim cellnome1 As Cell = New Cell(1, (dt2.Columns.Count - 1) / 5 * 3).Add(New Paragraph("Ordine di Tiro").SetFontSize(8)).SetBorder(iText.Layout.Borders.Border.NO_BORDER)
+                                        Dim cellnome1 As Cell = New Cell(1, uu * 3).Add(New Paragraph("Ordine di Tiro").SetFontSize(8)).SetBorder(iText.Layout.Borders.Border.NO_BORDER)
                                         col3.AddCell(cellnome1)
                                     End If
 
@@ -279,12 +279,12 @@ Partial Public Class principale
                                     col3.SetFont(carattere)
                                     col3.SetFontSize(12)
 
-                                    Dim cellimagesocieta As Cell = New Cell(1, (dt2.Columns.Count - 1) / 5 * 3).Add(imageins.SetWidth(imagein)).SetBorder(iText.Layout.Borders.Border.NO_BORDER)
+                                    Dim cellimagesocieta As Cell = New Cell(1, uu * 3).Add(imageins.SetWidth(imagein)).SetBorder(iText.Layout.Borders.Border.NO_BORDER)
                                     col3.AddCell(cellimagesocieta)
 
-                                    Dim cellnomeevento As Cell = New Cell(1, (dt2.Columns.Count - 1) / 5 * 3).Add(New Paragraph(nomesocieta + " - " + nomeevento).SetFont(carattere).SetFixedLeading(10).SetFontSize(12)).SetBorder(iText.Layout.Borders.Border.NO_BORDER)
+                                    Dim cellnomeevento As Cell = New Cell(1, uu * 3).Add(New Paragraph(nomesocieta + " - " + nomeevento).SetFont(carattere).SetFixedLeading(10).SetFontSize(12)).SetBorder(iText.Layout.Borders.Border.NO_BORDER)
                                     col3.AddCell(cellnomeevento)
-                                    Dim cdatagara As Cell = New Cell(1, (dt2.Columns.Count - 1) / 5 * 3).Add(New Paragraph(specialita + " , Data Inizio: " + Strings.Left(datafrom.ToString, 10) + ", Data Fine: " + Strings.Left(datato.ToString, 10) + ", Giorno: " + j.ToString)).SetBorder(iText.Layout.Borders.Border.NO_BORDER)
+                                    Dim cdatagara As Cell = New Cell(1, uu * 3).Add(New Paragraph(specialita + " , Data Inizio: " + Strings.Left(datafrom.ToString, 10) + ", Data Fine: " + Strings.Left(datato.ToString, 10) + ", Giorno: " + j.ToString)).SetBorder(iText.Layout.Borders.Border.NO_BORDER)
                                     col3.AddCell(cdatagara)
 
                                     Dim j2 As Integer
@@ -312,7 +312,7 @@ Partial Public Class principale
                                         o3 = z - jk + 1
                                     End If
                                     For o1 = 1 To o3
-                                        Dim j0 As Integer = 5 * o1
+                                        Dim j0 As Integer = 5 * (jk - 1 + o1)
                                         Dim cellnome As Cell = New Cell(1, 3).Add(New Paragraph("Orario: " + dt2.Rows(k)(0).ToString + ", Serie: " + dt2.Rows(k)(j0).ToString)).SetBorderLeft(iText.Layout.Borders.Border.NO_BORDER).SetBorderRight(iText.Layout.Borders.Border.NO_BORDER)
                                         col3.AddCell(cellnome)
                                     Next

@@ -25,8 +25,8 @@ Partial Public Class principale
         Dim myConnectionSQL As New MySqlConnection(ConnectionStringSQL)
         Dim tempo_elaborazione As Date
         tempo_elaborazione = Now
-        myConnectionSQL.Open()
         Try
+            myConnectionSQL.Open()
             StringaSql = "select * from programma where programma.data_inizio <= #" & prepara_data_now(Now) & "# and programma.data_fine >= #" & prepara_data_now(Now) & "#"
 
             Dim dataSet As New DataSet()
@@ -106,6 +106,7 @@ Partial Public Class principale
                                 GloTotPiattelli = 0
                                 Dim Pettorale As Integer
                                 Pettorale = 0
+                                GloMaxCampo = 0
                                 If dataSet.Tables("programmaep" & riga1).Rows(0)("Pettorale" & pos.ToString).ToString.Trim = "" Then
 
                                 Else
@@ -215,13 +216,14 @@ Partial Public Class principale
                                     GloTotPiattelli = GloTotBuoni + GloTotMancati
                                     Dim GloProgressivoString As String
                                     If GloResult.Trim <> "" Then
-                                        GloProgressivoString = "Select progressivo From risultatitestata where Anno = " & Now.Date.Year.ToString & " and Gara = @Gara and Giorno = @Giorno"
+                                        GloProgressivoString = "Select progressivo From risultatitestata where Anno = @Anno and Gara = @Gara and Giorno = @Giorno"
                                         GloProgressivoString = GloProgressivoString & " and campo = @Campo and Batteria = @Batteria and Serie = @Serie"
                                         Dim daprogep As MySqlDataAdapter
 
                                         daprogep = New MySqlDataAdapter()
 
                                         daprogep.SelectCommand = New MySqlCommand(GloProgressivoString, myConnectionSQL)
+                                        daprogep.SelectCommand.Parameters.AddWithValue("@Anno", dataSet.Tables(0).Rows(riga)(0))
                                         daprogep.SelectCommand.Parameters.AddWithValue("@Gara", dataSet.Tables(0).Rows(riga)(1))
                                         daprogep.SelectCommand.Parameters.AddWithValue("@Giorno", dataSet.Tables("programma" & riga.ToString).Rows(riga1)(2))
                                         daprogep.SelectCommand.Parameters.AddWithValue("@Campo", dataSet.Tables("programmaep" & riga1).Rows(0)("N_Campo"))

@@ -208,6 +208,7 @@ Partial Public Class principale
     Private Sub Button7_Click(sender As Object, e As EventArgs)
 
         MsgBox("ATTENZIONE. IL LIVE VERRA STOPPATO PER PERMETTERE LA CANCELLAZIONE DELLA GARA")
+        Dim conn_locale As MySql.Data.MySqlClient.MySqlConnection = Nothing
         Try
             temporizzatore.Enabled = False
 
@@ -231,19 +232,20 @@ Partial Public Class principale
                 Exit Sub
             End If
 
-            ' Choosing No leaves the timers stopped. Only the success path turns them back on.
+            ' Choosing No turns the timers back on, as the success path does.
             If MsgBox("ATTENZIONE - PROCESSO IRREVERSIBILE! Sei sicuro di voler continuare? Anno Gara: " & anno & ", Numero Gara: " & gara, MsgBoxStyle.YesNo, "ATTENZIONE") = MsgBoxResult.Yes Then
 
                 ' Each society has its own database, named by its licence code.
                 Dim conn_str_locale As String = "server=dbserver.example;database=" & generale.codicelicenza & ";user id=root;password=<DB_PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
-                Dim conn_locale = New MySql.Data.MySqlClient.MySqlConnection(conn_str_locale)
+                conn_locale = New MySql.Data.MySqlClient.MySqlConnection(conn_str_locale)
 
                 conn_locale.Open()
                 Dim sql As String = ""
 
 
-                ' Each delete runs on its own and there is no transaction. If one throws, the
-                ' earlier deletes stay done, and the Catch does not turn the timers back on.
+                ' The deletes run in one transaction, which the Catch rolls back by closing the
+                ' connection; it also turns the timers back on.
+                Dim transazione = conn_locale.BeginTransaction()
                 sql = "delete from classificasquadraserie where anno =  @anno and Gara = @gara"
                 Dim cmd As New MySql.Data.MySqlClient.MySqlCommand(sql, conn_locale)
                 cmd.Parameters.AddWithValue("@anno", anno)
@@ -337,6 +339,7 @@ Partial Public Class principale
                 cmd.Parameters.AddWithValue("@gara", gara)
                 cmd.ExecuteNonQuery()
 
+                transazione.Commit()
                 conn_locale.Close()
                 MsgBox("Cancellazione effettuata!")
                 ' The timers are back on before the e-mail is sent, so a mail failure reaches the
@@ -375,7 +378,16 @@ Partial Public Class principale
                 ' IsNumeric.
                 putonemail.Body = "<body><p><h4>Cancellata Gara Anno " + anno + ", Numero Gara: " + gara + ", Società:" + generale.codicelicenza + "</h4><br>Cordiali saluti.<br>mailer.example</body>"
                 miaemail.Send(putonemail)
+                putonemail.Dispose()
+                miaemail.Dispose()
 
+            Else
+                temporizzatore.Enabled = True
+
+                timerclassifiche.Enabled = True
+                timerprogrammaiscrizioni.Enabled = True
+                timerfast.Enabled = True
+                timerisrizioni.Enabled = True
             End If
 
         Catch ex As Exception
@@ -388,7 +400,13 @@ Partial Public Class principale
 
             elaborazioni.Items.Add(item)
             scrivilogerrori(elaborazioni.Items(elaborazioni.Items.Count - 1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems.Item(1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems.Item(2).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems.Item(3).Text)
+            If conn_locale IsNot Nothing Then conn_locale.Close()
+            temporizzatore.Enabled = True
 
+            timerclassifiche.Enabled = True
+            timerprogrammaiscrizioni.Enabled = True
+            timerfast.Enabled = True
+            timerisrizioni.Enabled = True
         End Try
     End Sub
 

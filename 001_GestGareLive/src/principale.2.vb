@@ -125,8 +125,8 @@ Partial Public Class principale
                                 For x1 = 1 To 6
                                     Dim Appprogressivo As Integer
                                     Dim appReiscrizione As Integer
-                                    Appprogressivo = mdbDataSet.Tables(1).Rows(0)("Progressivo" & CType(x1, String))
-                                    appReiscrizione = mdbDataSet.Tables(1).Rows(0)("Reiscrizione" & CType(x1, String))
+                                    Appprogressivo = IIf(Not IsDBNull(mdbDataSet.Tables(1).Rows(0)("Progressivo" & CType(x1, String))), mdbDataSet.Tables(1).Rows(0)("Progressivo" & CType(x1, String)), 0)
+                                    appReiscrizione = IIf(Not IsDBNull(mdbDataSet.Tables(1).Rows(0)("Reiscrizione" & CType(x1, String))), mdbDataSet.Tables(1).Rows(0)("Reiscrizione" & CType(x1, String)), 0)
 
                                     Dim riga As String
                                     riga = righe(0 + x + x1)

@@ -404,6 +404,7 @@ Partial Public Class principale
         Catch ex As Exception
             scrivilogerrori("Elfipa", Now.ToString, "Lettura risultati da elfipa", "ERROR - " & ex.Message)
         End Try
+        If MyConnMySQL.State = ConnectionState.Open Then MyConnMySQL.Close()
     End Sub
     ''' <summary>
     ''' For every gara whose dates include today, copies each local batteria flag_stato to the

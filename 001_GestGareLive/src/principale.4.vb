@@ -108,9 +108,9 @@ Partial Public Class principale
     End Sub
 
     Private Sub CheckIDShootingData()
+        Dim connstring As String = "server=db.results.example;database=" & codicelicenza & ";user id=root;password=<PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
+        Dim conn As MySqlConnection = New MySqlConnection(connstring)
         Try
-            Dim connstring As String = "server=db.results.example;database=" & codicelicenza & ";user id=root;password=<PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
-            Dim conn As MySqlConnection = New MySqlConnection(connstring)
             Dim query As String
             conn.Open()
             query = "SHOW COLUMNS FROM iscrizioni LIKE 'idshootingdata'"
@@ -127,6 +127,7 @@ Partial Public Class principale
             conn.Close()
 
         Catch ex As Exception
+            If conn.State = ConnectionState.Open Then conn.Close()
 
         End Try
     End Sub
@@ -163,6 +164,7 @@ Partial Public Class principale
         (System.Diagnostics.Process.GetCurrentProcess.ProcessName).Length > 1 Then
             MessageBox.Show("GestGare Live è già avviato sul computer.", "Multiple Instances Forbidden", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Application.Exit()
+            Exit Sub
         End If
 
         If Not IO.Directory.Exists(Application.StartupPath & "/csv") Then
@@ -255,9 +257,9 @@ Partial Public Class principale
     End Sub
 
     Private Sub ControllaDoppiettoPC()
+        Dim connstring As String = "server=db.results.example;database=" & codicelicenza & ";user id=root;password=<PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
+        Dim conn As MySqlConnection = New MySqlConnection(connstring)
         Try
-            Dim connstring As String = "server=db.results.example;database=" & codicelicenza & ";user id=root;password=<PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
-            Dim conn As MySqlConnection = New MySqlConnection(connstring)
             Dim query As String
             conn.Open()
             query = "SHOW COLUMNS FROM programma LIKE 'DoppiettoPC'"
@@ -274,15 +276,16 @@ Partial Public Class principale
             conn.Close()
 
         Catch ex As Exception
+            If conn.State = ConnectionState.Open Then conn.Close()
 
         End Try
     End Sub
 
 
     Private Sub ControllaEsistenzaTabellaPremi()
+        Dim connstring As String = "server=db.results.example;database=" & codicelicenza & ";user id=root;password=<PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
+        Dim conn As MySqlConnection = New MySqlConnection(connstring)
         Try
-            Dim connstring As String = "server=db.results.example;database=" & codicelicenza & ";user id=root;password=<PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
-            Dim conn As MySqlConnection = New MySqlConnection(connstring)
             Dim query As String
             conn.Open()
             query = "CREATE TABLE IF NOT EXISTS premi (
@@ -298,6 +301,7 @@ Partial Public Class principale
             conn.Close()
 
         Catch ex As Exception
+            If conn.State = ConnectionState.Open Then conn.Close()
 
         End Try
     End Sub

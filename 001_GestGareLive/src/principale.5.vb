@@ -162,7 +162,7 @@ Partial Public Class principale
                         elaborazioni.Items.Add(elemento)
                         scrivilogerrori(elaborazioni.Items(elaborazioni.Items.Count - 1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(2).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(3).Text)
                         Dim oFs As IO.FileStream
-                        oFs = IO.File.Create(Application.StartupPath + "\Report Log GG Live - " + CStr(Today.Year).Trim + CStr(Today.Month).Trim + CStr(Today.Day).Trim + CStr(Hour(Now)).Trim + CStr(Minute(Now)).Trim + CStr(Second(Now)).Trim + ".csv")
+                        oFs = New IO.FileStream(Application.StartupPath + "\Report Log GG Live - " + CStr(Today.Year).Trim + CStr(Today.Month).Trim + CStr(Today.Day).Trim + CStr(Hour(Now)).Trim + CStr(Minute(Now)).Trim + CStr(Second(Now)).Trim + ".csv", IO.FileMode.Append)
                         Dim Temp As Byte()
                         Temp = New System.Text.UTF8Encoding(True).GetBytes("sql" + ";" + System.Environment.NewLine)
                         oFs.Write(Temp, 0, Temp.Length)
@@ -179,17 +179,17 @@ Partial Public Class principale
             comandosqlExcel.CommandText = xsql
             da1.SelectCommand = comandosqlExcel
             da1.Fill(ds1, "programma1")
-            If ds1.Tables(0).Rows.Count > 0 Then
+            If ds1.Tables("programma1").Rows.Count > 0 Then
                 If xconn2.State = 0 Then
                     xconn2.Open()
                 End If
-                For t As Integer = 0 To ds1.Tables(0).Rows.Count - 1
+                For t As Integer = 0 To ds1.Tables("programma1").Rows.Count - 1
                     xsql = "Insert into gruppiclassifiche (Anno, Gara, Gruppo, Descrizione,TipoFinale) VALUES ("
                     xsql = xsql & "@Anno , @Gara , 0 , "
                     xsql = xsql & "'GENERALE INDIVIDUALE', '') ON DUPLICATE KEY UPDATE Descrizione = 'GENERALE INDIVIDUALE'"
                     Dim mySqlComm As New MySqlCommand(xsql, xconn2)
-                    mySqlComm.Parameters.AddWithValue("@Anno", ds1.Tables(0).Rows(t)(0))
-                    mySqlComm.Parameters.AddWithValue("@Gara", ds1.Tables(0).Rows(t)(1))
+                    mySqlComm.Parameters.AddWithValue("@Anno", ds1.Tables("programma1").Rows(t)(0))
+                    mySqlComm.Parameters.AddWithValue("@Gara", ds1.Tables("programma1").Rows(t)(1))
                     mySqlComm.ExecuteNonQuery()
                     mySqlComm = Nothing
                 Next

@@ -62,6 +62,7 @@ Partial Public Class principale
                 Dim tabellaiscr As New DataTable
                 daiscr.Fill(tabellaiscr)
 
+                datipresenti = False
                 For riga As Integer = 0 To cn_dati.Tables(0).Rows.Count - 1
                     ' Reopens the connection if it is found closed before each row.
                     If (mysql_conn.State = System.Data.ConnectionState.Closed) Then
@@ -135,7 +136,6 @@ Partial Public Class principale
                     If riga <> cn_dati.Tables(0).Rows.Count - 1 Then
                         ssql = ssql & " , "
                     End If
-                    datipresenti = False
                     ' The nine Class_Spec columns follow the main fields, at numcampi + 1 to
                     ' numcampi + 9.
                     For numclass As Integer = numcampi + 1 To numcampi + 1 + 8
@@ -248,6 +248,7 @@ Partial Public Class principale
         Catch ex As Exception
             ' An error here is shown to the user and not added to elaborazioni.
             MsgBox(ex.Message)
+            If mysql_conn.State = ConnectionState.Open Then mysql_conn.Close()
 
         End Try
 

@@ -25,6 +25,7 @@ Partial Public Class principale
         ' database name is codicelicenza.
         connStringMysql = "server=results-db.example;database=" & codicelicenza & ";user id=root;password=DB_PASSWORD;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=True;POOLING=FALSE"
         Dim MySqlConn As New MySqlConnection(connStringMysql)
+        Dim MyFileTestata As FileStream = Nothing, MyFileRiga As FileStream = Nothing, myfileserie As FileStream = Nothing
         Try
             Dim dataSet As New DataSet
             Dim dataAdapter As New System.Data.OleDb.OleDbDataAdapter
@@ -70,9 +71,9 @@ Partial Public Class principale
                 Dim NomeFile2 As String = Application.StartupPath & "/csv/classificheriga" & Now().ToString.Replace("/", " ").Replace(":", " ") & ".csv"
                 Dim nomefileserie As String = Application.StartupPath & "/csv/classificheserie" & Now().ToString.Replace("/", " ").Replace(":", " ") & ".csv"
 
-                Dim MyFileTestata As FileStream = File.Create(nomefileTestata)
-                Dim MyFileRiga As FileStream = File.Create(NomeFile2)
-                Dim myfileserie As FileStream = File.Create(nomefileserie)
+                MyFileTestata = File.Create(nomefileTestata)
+                MyFileRiga = File.Create(NomeFile2)
+                myfileserie = File.Create(nomefileserie)
                 For i As Integer = 0 To dataSet.Tables(0).Rows.Count - 1
                     If MySqlConn.State = ConnectionState.Closed Then
                         MySqlConn.Open()
@@ -272,6 +273,9 @@ Partial Public Class principale
             riga.SubItems.Add("ERROR  - " & ex.Message)
             elaborazioni.Items.Add(riga)
             scrivilogerrori(elaborazioni.Items.Item(elaborazioni.Items.Count - 1).Text, elaborazioni.Items.Item(elaborazioni.Items.Count - 1).SubItems(1).Text, elaborazioni.Items.Item(elaborazioni.Items.Count - 1).SubItems(2).Text, elaborazioni.Items.Item(elaborazioni.Items.Count - 1).SubItems(3).Text)
+            If MyFileTestata IsNot Nothing Then MyFileTestata.Close()
+            If MyFileRiga IsNot Nothing Then MyFileRiga.Close()
+            If myfileserie IsNot Nothing Then myfileserie.Close()
         End Try
         ' This runs after both the success path and the outer Catch.
         If MySqlConn.State = ConnectionState.Open Then MySqlConn.Close()
@@ -393,10 +397,10 @@ Partial Public Class principale
     ''' reads the per-target strings from Access and writes them back to MySQL.
     ''' </summary>
     Private Sub recupera_piattelli()
+        Dim connStringMysql As String
+        connStringMysql = "server=results-db.example;database=" & codicelicenza & ";user id=root;password=DB_PASSWORD;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
+        Dim MySqlConn As New MySqlConnection(connStringMysql)
         Try
-            Dim connStringMysql As String
-            connStringMysql = "server=results-db.example;database=" & codicelicenza & ";user id=root;password=DB_PASSWORD;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
-            Dim MySqlConn As New MySqlConnection(connStringMysql)
             Dim xSelect As String
             xSelect = "SELECT risultatitestata.anno, risultatitestata.gara, risultatiriga.progressivo, risultatiriga.progressivoiscr, risultatiriga.Reiscrizione, risultatiriga.Posizione, " & _
                     "Giorno, Campo, Batteria, Serie, Squadra, Piattelli " & _
@@ -463,7 +467,8 @@ Partial Public Class principale
             Conn.Close()
             MySqlConn.Close()
         Catch ex As Exception
-
+            scrivilogerrori("Recupero piattelli", Now.ToString, "Recupero piattelli", "ERROR - " & ex.Message)
+            If MySqlConn.State = ConnectionState.Open Then MySqlConn.Close()
         End Try
     End Sub
 #End Region

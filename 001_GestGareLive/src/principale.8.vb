@@ -79,6 +79,7 @@ Partial Public Class principale
                 Dim ValuesFieldsUpdate As String = ""
                 Dim updateQuery As String = ""
                 Dim parametriRighe As New List(Of MySqlParameter)
+                Dim aggiornamenti As New List(Of OleDbCommand)
 
                 Dim nIscrizione As Integer = 0
 
@@ -172,7 +173,7 @@ Partial Public Class principale
                             cmd.Connection = connMysql
                             cmd.ExecuteNonQuery()
 
-                            sSQL = "Select progressivo from risultatitestata order by Progressivo DESC limit 0,1"
+                            sSQL = "Select LAST_INSERT_ID()"
                             Dim ad As New MySqlDataAdapter
                             ad.SelectCommand = New MySqlCommand(sSQL, connMysql)
 
@@ -246,7 +247,7 @@ Partial Public Class principale
                                 Command.Parameters.AddWithValue("?", dsRisultati.Tables(0).Rows(i)(5))
                                 Command.Parameters.AddWithValue("?", dsRisultati.Tables(0).Rows(i)(7).ToString)
                                 Command.Parameters.AddWithValue("?", dsRisultati.Tables(0).Rows(i)(9))
-                                Command.ExecuteNonQuery()
+                                aggiornamenti.Add(Command)
                             Else
                                 'RISULTATO CANCELLATO
                                 sSQL = "Update batterie set Flag_Risultati = 1 where  "
@@ -268,7 +269,7 @@ Partial Public Class principale
                                 Command.Parameters.AddWithValue("?", dsRisultati.Tables(0).Rows(i)(5))
                                 Command.Parameters.AddWithValue("?", dsRisultati.Tables(0).Rows(i)(7).ToString)
                                 Command.Parameters.AddWithValue("?", dsRisultati.Tables(0).Rows(i)(9))
-                                Command.ExecuteNonQuery()
+                                aggiornamenti.Add(Command)
 
                             End If
                         End If
@@ -291,6 +292,10 @@ Partial Public Class principale
                     Dim cmdInsert As New MySqlCommand(sqlToExec, connMysql)
                     cmdInsert.Parameters.AddRange(parametriRighe.ToArray())
                     cmdInsert.ExecuteNonQuery()
+                    ' The squads are marked only once their rows are stored, so a failed upload is sent again.
+                    For Each aggiornamento As OleDbCommand In aggiornamenti
+                        aggiornamento.ExecuteNonQuery()
+                    Next
                 End If
             End If
 
@@ -305,6 +310,7 @@ Partial Public Class principale
             scrivilogerrori(elaborazioni.Items(elaborazioni.Items.Count - 1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(1).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(2).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(3).Text)
 
             connection.Close()
+            If connMysql.State = ConnectionState.Open Then connMysql.Close()
             Exit Sub
         End Try
 

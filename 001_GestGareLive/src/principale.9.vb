@@ -39,7 +39,7 @@ risultati.SerieI_2, risultati.BuoniI, risultati.ZeriI,risultati.SerieJ_1,risulta
 risultati.SerieK_1,risultati.SerieK_2, risultati.BuoniK, risultati.ZeriK, risultati.SerieL_1, risultati.SerieL_2, risultati.BuoniL, risultati.ZeriL,
 risultati.SerieM_1, risultati.SerieM_2, risultati.BuoniM, risultati.ZeriM, risultati.SerieS_1, risultati.SerieS_2, risultati.BuoniS, risultati.ZeriS,risultati.SerieV_1,
 risultati.SerieV_2, risultati.BuoniV, risultati.ZeriV, iscrizioni.Pettorale1, risultati.PosizioneI, risultati.PosizioneJ, risultati.PosizioneL,
-risultati.PosizioneK, risultati.PosizioneM, Batterie.Serie1, Batterie.Progressivo1, Batterie.Reiscrizione1, Batterie.Serie2, Batterie.Progressivo2, Batterie.Reiscrizione2, 
+risultati.PosizioneK, risultati.PosizioneM, risultati.PosizioneS, Batterie.Serie1, Batterie.Progressivo1, Batterie.Reiscrizione1, Batterie.Serie2, Batterie.Progressivo2, Batterie.Reiscrizione2, 
 Batterie.Serie3, Batterie.Progressivo3, Batterie.Reiscrizione3, Batterie.Serie4, Batterie.Progressivo4, Batterie.Reiscrizione4, Batterie.Serie5, Batterie.Progressivo5, Batterie.Reiscrizione5, Batterie.Serie6, 
 Batterie.Progressivo6, Batterie.Reiscrizione6
 From programma, batterie, iscrizioni, risultati Where
@@ -144,11 +144,8 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
 
                         cmdins.ExecuteNonQuery()
 
-                        ' The new header's id is taken as the highest Progressivo in the table.
-                        ' This relies on no other row being added to risultatitestata between the
-                        ' insert and this read. If the table returns no row, risultato keeps its
-                        ' previous value.
-                        sql = "Select progressivo from risultatitestata order by Progressivo DESC limit 0,1"
+                        ' The new header's id is the one this connection's insert generated.
+                        sql = "Select LAST_INSERT_ID()"
                         Dim adpinsert As MySqlDataAdapter
                         Dim tabellaLive As DataTable
                         adpinsert = New MySqlDataAdapter
@@ -187,8 +184,13 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
                                 ' Piattelli is SerieX_1 padded or cut to exactly 25 characters,
                                 ' then SerieX_2 appended. For example, "1101" gets 21 spaces
                                 ' before the second part. RisultatoPrecedente is always 0.
-                                ' TotalePiattelli is zeri + buoni, for example 5 + 20 = 25.
-                                risultatiriga = risultatiriga & " " & segnaposto(parametririga, Strings.Left(ds.Tables(0).Rows(c)("serie" + ds.Tables(0).Rows(c)("serie").ToString.Trim + "_1").ToString + spazivuoti(25), 25) + ds.Tables(0).Rows(c)("serie" + ds.Tables(0).Rows(c)("serie").ToString.Trim + "_2").ToString) + " , " + segnaposto(parametririga, ds.Tables(0).Rows(c)("buoni" + ds.Tables(0).Rows(c)("serie").ToString.Trim).ToString) + "  , 0 ,  " + segnaposto(parametririga, (ds.Tables(0).Rows(c)("zeri" + ds.Tables(0).Rows(c)("serie")) + ds.Tables(0).Rows(c)("buoni" + ds.Tables(0).Rows(c)("serie"))).ToString) + " , "
+                                ' TotalePiattelli is zeri + buoni, for example 5 + 20 = 25. A
+                                ' shooter with no score yet gets empty targets and zero totals.
+                                If IsDBNull(ds.Tables(0).Rows(c)("buoni" + ds.Tables(0).Rows(c)("serie").ToString.Trim)) = False Then
+                                    risultatiriga = risultatiriga & " " & segnaposto(parametririga, Strings.Left(ds.Tables(0).Rows(c)("serie" + ds.Tables(0).Rows(c)("serie").ToString.Trim + "_1").ToString + spazivuoti(25), 25) + ds.Tables(0).Rows(c)("serie" + ds.Tables(0).Rows(c)("serie").ToString.Trim + "_2").ToString) + " , " + segnaposto(parametririga, ds.Tables(0).Rows(c)("buoni" + ds.Tables(0).Rows(c)("serie").ToString.Trim).ToString) + "  , 0 ,  " + segnaposto(parametririga, (ds.Tables(0).Rows(c)("zeri" + ds.Tables(0).Rows(c)("serie")) + ds.Tables(0).Rows(c)("buoni" + ds.Tables(0).Rows(c)("serie"))).ToString) + " , "
+                                Else
+                                    risultatiriga = risultatiriga & " '' , 0 , 0 ,  0 , "
+                                End If
                                 ' Every row ends in ") , ". The trailing " , " of the last row is
                                 ' stripped before sending.
                                 risultatiriga = risultatiriga & " NULL , NULL ,NULL ,NULL , " + segnaposto(parametririga, ds.Tables(0).Rows(c)("flag_stato").ToString) + ") , "
@@ -315,6 +317,7 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
             ' the same culture that produced it.
             scrivilogerrori(elaborazioni.Items(elaborazioni.Items.Count - 1).Text, CDate(elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(1).Text), elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(2).Text, elaborazioni.Items(elaborazioni.Items.Count - 1).SubItems(3).Text)
             connessione1.Close()
+            If connessioneLive.State = ConnectionState.Open Then connessioneLive.Close()
             Exit Sub
         End Try
 

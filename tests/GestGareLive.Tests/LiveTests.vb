@@ -38,7 +38,8 @@ Public Class LiveTests
     Public Sub SquadraFinitaNonSiSovrascriveDalTabellone()
         Prepara("F")
         Esegui("DELETE FROM risultatitestata; DELETE FROM risultatiriga")
-        Accesso("C:\GestGare\GestGare.mdb", "UPDATE BATTERIE SET flag_stato = 2 WHERE Gara = 15")
+        ' One shooter of the finished squad has no score.
+        Accesso("C:\GestGare\GestGare.mdb", "UPDATE BATTERIE SET flag_stato = 2 WHERE Gara = 15; UPDATE RISULTATI SET Buoni1 = NULL WHERE Gara = 15 AND Progressivo = 3")
 
         Passa(Avvia(), Function() Riga(1) <> "" AndAlso Riga(5).StartsWith("110 "))
 
@@ -60,6 +61,21 @@ Public Class LiveTests
         Assert.Equal("0110                     |2|4", Riga(1))
         Assert.Equal("0011                     |2|4", Riga(2))
         Assert.Equal("1101                                              |3|4", Riga(5))
+    End Sub
+
+    <Fact>
+    Public Sub ServerCheRifiutaLaConnessioneNonFermaIlPassaggio()
+        Prepara("E", "0")
+        ' A licence whose database the server does not hold.
+        File.WriteAllText("C:\GestGare\SetUpGG.dat", File.ReadAllText("C:\GestGare\SetUpGG.dat").Replace("GG01", "GG99"))
+        Dim f = Avvia()
+        Attendi(10000, Function() f.elaborazioni.Items.Cast(Of ListViewItem)().Any(Function(r) r.Text = "EP0001"))
+        Attendi(1500)
+        Dim attivo = f.timerfast.Enabled
+        f.timerfast.Enabled = False
+        f.Dispose()
+
+        Assert.True(attivo)
     End Sub
 
     <Fact>
