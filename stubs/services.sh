@@ -97,8 +97,8 @@ if [ ! -f "$run/ftp-cert.pem" ]; then
   openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=FTP stand-in" \
     -addext "subjectAltName=DNS:downloads.example,DNS:live-server.example" \
     -keyout "$run/ftp-key.pem" -out "$run/ftp-cert.pem" >/dev/null 2>&1
-  cert-sync --user "$run/ftp-cert.pem" >/dev/null
 fi
+cert-sync --user "$run/ftp-cert.pem" >/dev/null
 if ! (exec 3<>/dev/tcp/127.0.0.1/21) 2>/dev/null; then
   /usr/bin/python3 "$here/ftpserver.py" 127.0.0.1 21 "$ftp" administrator '<FTP_PASSWORD>' "$run/ftp-cert.pem" "$run/ftp-key.pem" >"$run/ftp.log" 2>&1 &
   for _ in $(seq 40); do (exec 3<>/dev/tcp/127.0.0.1/21) 2>/dev/null && break; sleep 0.25; done
