@@ -93,8 +93,10 @@ if [ ! -f "$dir/mysql-8.0.28-winx64.zip" ]; then
   : > "$run/zip/mysql-8.0.28-winx64/bin/mysqld.exe"
   (cd "$run/zip" && zip -qr "$dir/mysql-8.0.28-winx64.zip" mysql-8.0.28-winx64)
 fi
+# Each certificate gets its own name: Mono picks a trusted root by name, and a copy of an older one left
+# in its store would otherwise stand in for the new one.
 if [ ! -f "$run/ftp-cert.pem" ]; then
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=FTP stand-in" \
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=FTP stand-in $(date +%s%N)" \
     -addext "subjectAltName=DNS:downloads.example,DNS:live-server.example" \
     -keyout "$run/ftp-key.pem" -out "$run/ftp-cert.pem" >/dev/null 2>&1
 fi
