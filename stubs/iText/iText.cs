@@ -1,5 +1,5 @@
 // STAND-IN for iText 7 (not served by the package registry here): the namespaces, types and members
-// that 001's shooting-order PDF (principale.13.vb) calls, and no others. The work is handed on to
+// that 001's shooting-order PDF (principale.OrdineTiro.vb) calls, and no others. The work is handed on to
 // PDFsharp-MigraDoc: pages, tables with spans, paragraphs, fonts, the logo image and page breaks;
 // Document.Close writes the file that the PdfWriter names.
 using System;
