@@ -18,7 +18,6 @@ Partial Public Class principale
                 versione.Text = "GestGare Live Update Results - Versione " & versioneprogramma & " del " & dataaggiornamento
                 Dim connstring As String = "server=db.results.example;database=impostazioni;user id=root;password=<PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
                 Dim conn As MySqlConnection = New MySqlConnection(connstring)
-                Dim reader As MySqlDataReader
                 Try
                     conn.Open()
                     Dim query As String
@@ -27,7 +26,6 @@ Partial Public Class principale
                     Dim adapter As New MySqlDataAdapter
                     adapter.SelectCommand = New MySqlCommand(query, conn)
                     adapter.SelectCommand.Parameters.AddWithValue("@versione", versioneprogramma)
-                    Dim userstable As New DataTable
                     adapter.Fill(table)
 
                     If table.Rows.Count > 0 Then
@@ -44,7 +42,6 @@ Partial Public Class principale
             Else
                 Dim connstring As String = "server=db.results.example;database=impostazioni;user id=root;password=<PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
                 Dim conn As MySqlConnection = New MySqlConnection(connstring)
-                Dim reader As MySqlDataReader
                 Try
                     conn.Open()
                     Dim query As String
@@ -328,7 +325,7 @@ Partial Public Class principale
             oledbAdapter.SelectCommand = oledbcommand
             oledbAdapter.Fill(ds, "orario")
             If ds.Tables(0).Rows.Count > 0 Then
-                Return CType(ds.Tables(0).Rows(0)(0).ToString, String)
+                Return ds.Tables(0).Rows(0)(0).ToString
             Else
                 Return ""
             End If
@@ -353,7 +350,6 @@ Partial Public Class principale
             query = "select Anno, Gara, OrariOnLine from programma where (Data_Inizio >=#" & prepara_data_now(datameno2) & "# and Data_Inizio <= #" & prepara_data_now(data2) & "#)"
 
             Dim strconnect As String
-            Dim strQuery As String
             strconnect = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase
             Dim data As Date = Now
 

@@ -26,9 +26,7 @@ Partial Public Class principale
         ' With pooling off, each Open creates a new physical connection to the schema named by
         ' codicelicenza.
         connect = "server=db.example;database=" & codicelicenza & ";user id=root;password=YOUR_DB_PASSWORD;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
-        Dim con As New Mysqlconnection(connect)
-        Dim comando As Mysqlcommand
-        Dim Apersocomp As String
+        Dim con As New MySqlConnection(connect)
 
         Try
             ' The whole file is read once. If it is missing, the outer Catch logs the error and no
@@ -42,13 +40,9 @@ Partial Public Class principale
             ' with their lines.
             For AppCampo = 1 To 16
 
-                Dim flagstato1 As Integer
-                Dim Prog As Integer
                 Dim gara As Integer
                 Dim appbatteria As Integer
-                Dim appserie As String
                 Dim sqltext As String
-                Dim AppSql As String
 
                 If GloElfipaAbil(AppCampo) = 1 Then
                     ' Each field has a 10-line block in elfipa.txt. For field 3, x = 20: the squad
@@ -59,7 +53,6 @@ Partial Public Class principale
                     Dim x = (AppCampo - 1) * 10
                     Dim riga1 As String
                     riga1 = righe(0 + x + 8)
-                    Dim flag As String = Mid$(riga1, 1, 66)
                     ' Val returns 0 for non-numeric text. A zero gara skips the field.
                     appbatteria = Val(Mid$(riga1, 19, 4))
                     gara = Val(Mid$(riga1, 12, 4))
@@ -72,9 +65,7 @@ Partial Public Class principale
                         Dim mdbDataSet As DataSet = New DataSet
                         Dim mdbDataAdapter As OleDbDataAdapter = New OleDbDataAdapter
                         Dim mdbCommand As OleDbCommand = New OleDbCommand
-                        Dim mdbErrMsgText As String
                         Dim AppSpecialita As String
-                        Dim giorno1 As Integer
                         Dim giorno As Integer
 
                         ' Connect to the database and fill a dataset with a table
@@ -125,27 +116,23 @@ Partial Public Class principale
                                 For x1 = 1 To 6
                                     Dim Appprogressivo As Integer
                                     Dim appReiscrizione As Integer
-                                    Appprogressivo = IIf(Not IsDBNull(mdbDataSet.Tables(1).Rows(0)("Progressivo" & CType(x1, String))), mdbDataSet.Tables(1).Rows(0)("Progressivo" & CType(x1, String)), 0)
-                                    appReiscrizione = IIf(Not IsDBNull(mdbDataSet.Tables(1).Rows(0)("Reiscrizione" & CType(x1, String))), mdbDataSet.Tables(1).Rows(0)("Reiscrizione" & CType(x1, String)), 0)
+                                    Appprogressivo = IIf(Not IsDBNull(mdbDataSet.Tables(1).Rows(0)("Progressivo" & x1)), mdbDataSet.Tables(1).Rows(0)("Progressivo" & x1), 0)
+                                    appReiscrizione = IIf(Not IsDBNull(mdbDataSet.Tables(1).Rows(0)("Reiscrizione" & x1)), mdbDataSet.Tables(1).Rows(0)("Reiscrizione" & x1), 0)
 
                                     Dim riga As String
                                     riga = righe(0 + x + x1)
 
                                     ' 25 characters starting at column 35, one per target.
                                     Dim piattelli As String = Mid(Mid(riga, 1, 66), 35, 25)
-                                    Dim piattelliT As String = ""
                                     Dim piattelliW As String = ""
                                     Dim piattelliB As String = "" ' Added for TIRO A SEGNO so that they are not filled in Elfipa
-                                    Dim appbuoni As Integer
                                     Dim appbuoniw As Integer = 0
                                     Dim appbuonib As Integer = 0 ' Added for TIRO A SEGNO so that they are not filled in Elfipa
                                     Dim appbuoni1 As String = ""
                                     Dim totale As Integer
-                                    Dim Appgiorno As String
                                     Dim tbNav As DataTable
                                     Dim risultatoprecedente As Long
 
-                                    Dim xxx As Long
 
                                     ' Shows each shooter's raw target string in the list before
                                     ' decoding.
@@ -315,8 +302,7 @@ Partial Public Class principale
 
         Dim connect As String
         connect = "server=db.example;database=" & codicelicenza & ";user id=root;password=YOUR_DB_PASSWORD;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
-        Dim con As New MysqlConnection(connect)
-        Dim cmd As MySqlCommand
+        Dim con As New MySqlConnection(connect)
 
 
         Try
@@ -324,12 +310,8 @@ Partial Public Class principale
             ' The file is read before the MySQL connection opens, so a missing file never opens
             ' one.
             Dim righe As String() = System.IO.File.ReadAllLines("C:\GestGare\elfipa.txt", Encoding.Default)
-            Dim vColonne() As String
-            Dim vRighe() As String
             Dim X As Integer
 
-            Dim AppRiga As String
-            Dim NewLine As String
             'Apri connessione al database
             con.Open()
 
@@ -339,8 +321,6 @@ Partial Public Class principale
                     Dim riga1 As String
                     riga1 = righe(0 + y + 8)
 
-                    Dim flag As String
-                    flag = Mid$(riga1, 1, 66)
                     x = 0
                     ' Non-numeric squad or competition columns leave 0. A zero gara skips the
                     ' field without an error.
@@ -359,7 +339,6 @@ Partial Public Class principale
                         Dim mdbDataSet As DataSet = New DataSet
                         Dim mdbDataAdapter As OleDbDataAdapter = New OleDbDataAdapter
                         Dim mdbCommand As OleDbCommand = New OleDbCommand
-                        Dim mdbErrMsgText As String
                         Dim sqltext As String
                         Dim AppSpecialita As String
                         Dim giorno As Integer
@@ -407,13 +386,12 @@ Partial Public Class principale
                                     Dim appReiscrizione As Integer
                                     ' A DBNull slot becomes 0, so the update then matches
                                     ' ProgressivoIscr = 0 / Reiscrizione = 0.
-                                    Appprogressivo = IIf(Not IsDBNull(mdbDataSet.Tables(1).Rows(0)("Progressivo" & CType(x1, String))), mdbDataSet.Tables(1).Rows(0)("Progressivo" & CType(x1, String)), 0)
-                                    appReiscrizione = IIf(Not IsDBNull(mdbDataSet.Tables(1).Rows(0)("Reiscrizione" & CType(x1, String))), mdbDataSet.Tables(1).Rows(0)("Reiscrizione" & CType(x1, String)), 0)
+                                    Appprogressivo = IIf(Not IsDBNull(mdbDataSet.Tables(1).Rows(0)("Progressivo" & x1)), mdbDataSet.Tables(1).Rows(0)("Progressivo" & x1), 0)
+                                    appReiscrizione = IIf(Not IsDBNull(mdbDataSet.Tables(1).Rows(0)("Reiscrizione" & x1)), mdbDataSet.Tables(1).Rows(0)("Reiscrizione" & x1), 0)
 
                                     Dim riga As String
                                     riga = righe(0 + y + x1)
 
-                                    Dim flag2 = Mid$(riga, 1, 66)
 
                                     Dim piattelli As String = ""
                                     ' Both values of GloSourceLive read the same 25 columns.
@@ -424,21 +402,16 @@ Partial Public Class principale
                                         piattelli = Mid(riga, 102, 25)
                                     End If
 
-                                    Dim piattelliT As String = ""
                                     Dim piattelliW As String = ""
                                     Dim piattelliB As String = "" ' Added for TIRO A SEGNO so that they are not filled in Elfipa
-                                    Dim appbuoni As Integer
                                     Dim appbuoniw As Integer = 0
                                     Dim appbuonib As Integer = 0 ' Added for TIRO A SEGNO so that they are not filled in Elfipa
                                     Dim appbuoni1 As String = ""
                                     Dim totale As Integer
-                                    Dim Appgiorno As String
                                     Dim tbNav As DataTable
                                     Dim risultatoprecedente As Long = 0
 
-                                    Dim xxx As Long
 
-                                    Dim Appserie As String
 
                                     If AppSpecialita = "DT" Then
                                         For i As Integer = 1 To 25
@@ -520,11 +493,8 @@ Partial Public Class principale
                                     mysqlct.Fill(tbNav)
                                     If tbNav.Rows.Count > 0 Then
                                         Dim progressivo As Long
-                                        Dim quantipiattelli As Integer
 
                                         progressivo = tbNav.Rows(0)(0)
-                                        ' 15 for "DT", 25 otherwise.
-                                        quantipiattelli = IIf(AppSpecialita = "DT", 15, 25)
                                         sqltext = "update risultatiriga set Piattelli ='" & appbuoni1 & "', TotaleBuoni = " & appbuoniw.ToString() & " , RisultatoPrecedente = " & risultatoprecedente.ToString() & " , "
                                         ' Rows whose flagstato is 2 are left unchanged, even when
                                         ' the file holds new targets for that position.

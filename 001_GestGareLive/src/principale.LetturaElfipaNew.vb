@@ -14,9 +14,6 @@ Partial Public Class principale
         ' Elf is bounded to 160 because indexes 1..160 map one to one to the file records.
         Dim Elf(160) As Elf
         Dim resto As Integer
-        Dim strCMD As String
-        Dim strRec As String
-        Dim Pos_Str_Ricevuto As Integer
         Dim ListaPiattelliST As String
 
         elaborazione.Text = "Lettura elfipa.txt"
@@ -54,10 +51,8 @@ Partial Public Class principale
                     iniziocampo = (resto - 1) * 10
                     ricevuto = Elf(iniziocampo + 9).Ricevuto
                     inviato = Elf(iniziocampo + 9).Inviato
-                    Dim lunghezza As Integer = Len(ricevuto)
 
                     Dim fisso As Integer = Asc(Mid(inviato, 1, 1))
-                    Dim tempo As Integer = Val(Mid(inviato, 2, 1))
                     Dim NumeroBatteria As Integer = 0
                     ' Characters 19-22 of the header give the batteria and 12-15 the gara; text
                     ' that is not numeric leaves them at 0.
@@ -175,32 +170,17 @@ Partial Public Class principale
 
                                 Dim Progressivo As Integer
                                 Dim SelectSql As String
-                                Dim MysqlPiattelliSQL As String
-                                Dim CmdMySQL As MySqlCommand
-                                Dim reader As MySqlDataReader
-                                Dim Progressivo1 As Integer
-                                Dim Progressivo2 As Integer
-                                Dim Progressivo3 As Integer
-                                Dim Progressivo4 As Integer
-                                Dim Progressivo5 As Integer
-                                Dim Progressivo6 As Integer
                                 Dim iniziorex As Integer
-                                Dim ricevuto1 As String
-                                Dim ricevuto2 As String
-                                Dim ricevuto3 As String
-                                Dim ricevuto4 As String
-                                Dim ricevuto5 As String
-                                Dim ricevuto6 As String
 
 
                                 ' Columns 2, 3, 4 and 6 of BATTERIE are read by position as
                                 ' giorno, campo, batteria and serie. Reordering that table's
                                 ' columns breaks this lookup.
                                 SelectSql = "Select progressivo From risultatitestata" & _
-                                            " where Anno = " & CStr(Year(Now.Date())) & " and Gara = " & NumeroGara.ToString & _
-                                            " and Giorno = " & CStr(MyDataSet.Tables(1).Rows(0)(2).ToString()) & _
-                                            " and campo = " & CStr(MyDataSet.Tables(1).Rows(0)(3).ToString()) & _
-                                            " and Batteria = " & CStr(MyDataSet.Tables(1).Rows(0)(4).ToString()) & _
+                                            " where Anno = " & Year(Now.Date()) & " and Gara = " & NumeroGara.ToString & _
+                                            " and Giorno = " & MyDataSet.Tables(1).Rows(0)(2).ToString() & _
+                                            " and campo = " & MyDataSet.Tables(1).Rows(0)(3).ToString() & _
+                                            " and Batteria = " & MyDataSet.Tables(1).Rows(0)(4).ToString() & _
                                             " and Serie = @Serie"
 
                                 Dim da As MySqlDataAdapter
@@ -219,13 +199,11 @@ Partial Public Class principale
                                 For ProgressivoIscr As Integer = 1 To 6
                                     ' A null Progressivo or Reiscrizione becomes 0, and that value
                                     ' is then used in the update key.
-                                    Progressivo = IIf(Not IsDBNull(MyDataSet.Tables(1).Rows(0).Item("Progressivo" & CStr(ProgressivoIscr))), MyDataSet.Tables(1).Rows(0).Item("Progressivo" & CStr(ProgressivoIscr)), 0)
+                                    Progressivo = IIf(Not IsDBNull(MyDataSet.Tables(1).Rows(0).Item("Progressivo" & ProgressivoIscr)), MyDataSet.Tables(1).Rows(0).Item("Progressivo" & ProgressivoIscr), 0)
 
 
                                     Dim Reiscrizione As Integer
-                                    Reiscrizione = IIf(Not IsDBNull(MyDataSet.Tables(1).Rows(0).Item("Reiscrizione" & CStr(ProgressivoIscr))), MyDataSet.Tables(1).Rows(0).Item("Reiscrizione" & CStr(ProgressivoIscr)), 0)
-                                    Dim StringaPiatt As String
-                                    Dim Longstring As Integer
+                                    Reiscrizione = IIf(Not IsDBNull(MyDataSet.Tables(1).Rows(0).Item("Reiscrizione" & ProgressivoIscr)), MyDataSet.Tables(1).Rows(0).Item("Reiscrizione" & ProgressivoIscr), 0)
 
 
                                     ' Shooter positions 1..6 of a field are records iniziocampo+2
@@ -250,7 +228,7 @@ Partial Public Class principale
                                     Dim NumeroAlte_DT_PC As Integer = 0
                                     Dim ListaPiattelli As String = ""
                                     Dim RisultatoPrecedente As Long = 0
-                                    Dim TotalePiattelli, TotaleBuoni, numeropiattelli As Integer
+                                    Dim TotalePiattelli As Integer
 
                                     ' For DT, or PC with DoppiettoPC = 1, each of the 25
                                     ' characters codes a pair of targets and fills one position in
@@ -336,7 +314,6 @@ Partial Public Class principale
                                         ' Only the first matching header is used when several
                                         ' exist for the same serie.
                                         Dim ProgMySQL As Long = CLng(dt.Rows(0).Item(0))
-                                        Dim MaxRecord As Integer = IIf(Specialita = "DT", 15, 25)
 
                                         ' Statements from all fields and positions are joined with
                                         ' ";" and sent as one batch after the loop. Rows with
@@ -421,11 +398,9 @@ Partial Public Class principale
 
         Provider = "Provider=Microsoft.Jet.OLEDB.4.0;" & "Data Source=" & xDataBase
 
-        Dim CurrentDate As Date = Now
 
         MyConn1 = New System.Data.OleDb.OleDbConnection(Provider)
 
-        Dim CurrentTime As Date = Now
 
         elaborazione.Text = "Aggiornamento stato batteria "
         Application.DoEvents()
@@ -461,7 +436,7 @@ Partial Public Class principale
                 " batterie.Campo, Batterie.batteria, batterie.flag_stato" & vbCrLf & _
                 " From programma, batterie where" & vbCrLf & _
                 " programma.Anno = batterie.anno And programma.Gara = batterie.gara And" & vbCrLf & _
-                 " programma.Anno = """ & CStr(MyDataSet1.Tables(0).Rows(NumGara).Item(0).ToString().Trim & """ and ") & vbCrLf & _
+                 " programma.Anno = """ & MyDataSet1.Tables(0).Rows(NumGara).Item(0).ToString().Trim & """ and " & vbCrLf & _
                  " programma.gara = " & MyDataSet1.Tables(0).Rows(NumGara).Item(1).ToString().Trim & vbCrLf & _
                 " order by programma.anno, programma.gara, batterie.giorno," & _
                 "batterie.campo,batterie.batteria, batterie.serie"
@@ -478,8 +453,8 @@ Partial Public Class principale
                 MyDataAdapter2.Fill(MyDataSet2, "programma")
 
                 SQLCurrent = "Select progressivo, anno, gara,giorno, campo, batteria From risultatitestata " & _
-                "where Anno = " & CStr(MyDataSet1.Tables(0).Rows(NumGara).Item(0).ToString) & " and " & vbCrLf & _
-                "Gara = " & CStr(MyDataSet1.Tables(0).Rows(NumGara).Item(1).ToString)
+                "where Anno = " & MyDataSet1.Tables(0).Rows(NumGara).Item(0).ToString & " and " & vbCrLf & _
+                "Gara = " & MyDataSet1.Tables(0).Rows(NumGara).Item(1).ToString
                 Dim da1 As MySqlDataAdapter
                 da1 = New MySqlDataAdapter
                 da1.SelectCommand = New MySqlCommand(SQLCurrent, MyConnMySQL)
@@ -491,8 +466,8 @@ Partial Public Class principale
 
                 SQLCurrent = "Select progressivo,flagstato From risultatiriga " & _
                  "where progressivo in (Select progressivo From risultatitestata " & _
-                 "where Anno = " & CStr(MyDataSet1.Tables(0).Rows(NumGara).Item(0).ToString) & " and " & _
-                 "Gara = " & CStr(MyDataSet1.Tables(0).Rows(NumGara).Item(1).ToString) & ")"
+                 "where Anno = " & MyDataSet1.Tables(0).Rows(NumGara).Item(0).ToString & " and " & _
+                 "Gara = " & MyDataSet1.Tables(0).Rows(NumGara).Item(1).ToString & ")"
                 Dim da2 As MySqlDataAdapter
                 da2 = New MySqlDataAdapter
                 da2.SelectCommand = New MySqlCommand(SQLCurrent, MyConnMySQL)
@@ -540,8 +515,8 @@ Partial Public Class principale
                         If progremoto <> 0 Then
                             ' Updates collect in one batch per gara and are sent only when at
                             ' least one header differs.
-                            fine_query = fine_query & "update risultatiriga set flagstato = " & CStr(MyDataSet2.Tables(0).Rows(MyTableRow).Item(6).ToString) & _
-                            " where Progressivo = " & CStr(progremoto.ToString) & "; "
+                            fine_query = fine_query & "update risultatiriga set flagstato = " & MyDataSet2.Tables(0).Rows(MyTableRow).Item(6).ToString & _
+                            " where Progressivo = " & progremoto.ToString & "; "
                         End If
 
                     Next

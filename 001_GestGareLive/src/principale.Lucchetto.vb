@@ -15,7 +15,6 @@ Partial Public Class principale
 
             ' The Jet 4.0 OLE DB provider is available only to 32-bit processes.
             Dim strProvider As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase
-            Dim data_ultima_gara As Date = Now()
 
 
             Dim myConn As OleDb.OleDbConnection = New OleDb.OleDbConnection(strProvider)
@@ -352,7 +351,6 @@ Partial Public Class principale
                 timerisrizioni.Enabled = True
 
                 Dim miaemail As New System.Net.Mail.SmtpClient
-                Dim maill As New System.Net.Mail.MailMessage
                 miaemail.UseDefaultCredentials = True
                 ' Setting Credentials after UseDefaultCredentials replaces the default
                 ' credentials, so these explicit ones are the ones used.

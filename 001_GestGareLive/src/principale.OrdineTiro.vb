@@ -29,7 +29,6 @@ Partial Public Class principale
             Dim ds3 As New DataSet
             Dim da3 As New OleDb.OleDbDataAdapter
             Dim cmd3 As New OleDb.OleDbCommand
-            Dim datar1 As DateTime = Now
             sqlAccess = "Select Anno, Gara, Denominazione1, Nome_Societa,tabspecialita.descrizione, data_inizio, data_fine "
             sqlAccess &= "from Programma, tabspecialita  "
             sqlAccess &= "where Gara_scorrere = " + Chr(34) + "N" + Chr(34) + " and tabspecialita.codice = programma.specialita and (programma.Data_Inizio >=#" & prepara_data_now(datameno2) & "# and programma.Data_Inizio <= #" & prepara_data_now(data2) & "#)"
@@ -225,7 +224,6 @@ Partial Public Class principale
 
                         Dim carattere As PdfFont
                         carattere = PdfFontFactory.CreateFont(Application.StartupPath + "/javatext.ttf")
-                        Dim rotation As PdfNumber = New PdfNumber(90)
                         pdfDoc.SetDefaultPageSize(PageSize.A4.Rotate())
 
 
@@ -236,7 +234,6 @@ Partial Public Class principale
                         Dim datasheet As Table = New Table(1).UseAllAvailableWidth().AddCell(celldatasheet)
 
 
-                        Dim table1 As Table = New Table(1)
 
                         Dim z As Long = (dt2.Columns.Count - 1) / 5
 
@@ -265,7 +262,6 @@ Partial Public Class principale
                                     Dim logojourn As String = Application.StartupPath + "/" + "STUDIO-ESEMPIO.jpg"
                                     Dim imagein As Single = 50
                                     Dim imageins As Image = New Image(ImageDataFactory.Create(logojourn))
-                                    Dim cellsocietajournal As Cell = New Cell()
                                     If prima = True And k <> 0 Then
                                         Dim cellnome0 As Cell = New Cell(1, uu * 3).Add(New Paragraph("==============================").SetFontSize(8)).SetBorder(iText.Layout.Borders.Border.NO_BORDER)
                                         col3.AddCell(cellnome0)

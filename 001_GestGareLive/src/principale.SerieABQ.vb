@@ -7,7 +7,7 @@ Imports iText.Layout.Element
 Imports iText.Kernel.Font
 Imports iText.IO.Font.Constants
 Imports iText.Layout.Properties
-Imports sistema
+Imports System
 Partial Public Class principale
     Inherits System.Windows.Forms.Form
 

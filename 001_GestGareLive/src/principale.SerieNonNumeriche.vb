@@ -17,7 +17,6 @@ Partial Public Class principale
         Dim risultato As Long
         Dim stringaconn As String
         stringaconn = "Provider=Microsoft.Jet.OLEDB.4.0;" & "Data Source=" & xDataBase
-        Dim dataorastart As Date = Now
         Dim connessione1 As OleDb.OleDbConnection = New OleDb.OleDbConnection(stringaconn)
         Dim sql As String
         Dim datainizio As Date = Now

@@ -9,8 +9,6 @@ Partial Public Class principale
         Dim k As Long
         Dim comm As MySqlDataAdapter
         Dim mydatat As New DataTable
-        Dim myreader As MySqlDataReader
-        Dim text As String
         Dim comm2 As OleDbCommand
         Dim query As String
         Dim ora As Date
@@ -178,12 +176,6 @@ Partial Public Class principale
                     End If
                     Dim giorno As Integer
                     giorno = Val(dataSet2.Tables(0).Rows(conta)(3))
-                    Dim Reisc As Short
-                    Dim squ1, squ2, squ3, squ4, squ5, squ6 As Short
-                    Dim pet1, pet2, pet3, pet4, pet5, pet6, pet1f, stato As Integer
-                    Dim fl1, fl2, fl3, fls As Boolean
-                    Dim prog1, prog2, prog3, prog4, prog5, prog6 As Integer
-                    Dim reisc1, reisc2, reisc3, reisc4, reisc5, reisc6 As Short
 
 
                     If dataSet2.Tables(0).Rows(conta)("serie") <> "F" Then
