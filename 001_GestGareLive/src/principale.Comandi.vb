@@ -226,8 +226,8 @@ Partial Public Class principale
         Dim myOleDbConnection As New OleDb.OleDbConnection(ConnectionString)
         Dim ConnectionStringSQL As String = "server=results-host.example;database=" & codicelicenza & ";user id=root;password=<password>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
         Dim myConnectionSQL As New MySqlConnection(ConnectionStringSQL)
-        Dim GloProgressivoStringSQL As String = "server=localhost;database=EP0001;user id=epuser;password=<password>;port=3306;SslMode=none;UseCompression=True"
-        Dim myConnectionEPSQL As New MySqlConnection(GloProgressivoStringSQL)
+        Dim ConnectionStringEPSQL As String = "server=localhost;database=EP0001;user id=epuser;password=<password>;port=3306;SslMode=none;UseCompression=True"
+        Dim myConnectionEPSQL As New MySqlConnection(ConnectionStringEPSQL)
         Dim tempo_elaborazione As Date = Now
         Try
             myConnectionSQL.Open()

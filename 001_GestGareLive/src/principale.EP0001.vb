@@ -59,18 +59,18 @@ Partial Public Class principale
                     m_SqlDatAdap.SelectCommand = m_cmd1
                     m_SqlDatAdap.Fill(dataSet, "programma" & riga.ToString)
                     For riga1 = 0 To dataSet.Tables("programma" & riga.ToString).Rows.Count - 1
-                        Dim StipendiT As String
-                        StipendiT = ""
+                        Dim SqlEP As String
+                        SqlEP = ""
 
-                        StipendiT = "SELECT * FROM NOMI WHERE GARA=? AND GIORNO=?"
+                        SqlEP = "SELECT * FROM NOMI WHERE GARA=? AND GIORNO=?"
 
-                        StipendiT = StipendiT & " AND N_CAMPO=? AND BATTERIA=?"
+                        SqlEP = SqlEP & " AND N_CAMPO=? AND BATTERIA=?"
                         Dim aConnectionStringEP As String
                         aConnectionStringEP = ConnectionStringEP
                         Dim myOleDbConnectionEP As OleDbConnection = New OleDbConnection(aConnectionStringEP)
                         m_cmd1.Connection = myOleDbConnectionEP
                         m_cmd1.CommandType = CommandType.Text
-                        m_cmd1.CommandText = StipendiT
+                        m_cmd1.CommandText = SqlEP
                         m_cmd1.Parameters.Clear()
                         m_cmd1.Parameters.AddWithValue("@Gara", dataSet.Tables(0).Rows(riga)(1))
                         m_cmd1.Parameters.AddWithValue("@Giorno", dataSet.Tables("programma" & riga.ToString).Rows(riga1)(2))
@@ -123,8 +123,8 @@ Partial Public Class principale
                                     GloFlag_Risultati = dataSet.Tables("programma" & riga.ToString).Rows(riga1)("Flag_Stato") = 2 And dataSet.Tables("programma" & riga.ToString).Rows(riga1)("Flag_Risultati") = 1
                                     Dim GloPiattelli As String
                                     GloPiattelli = ""
-                                    StipendiT = "SELECT * FROM RISULTATI WHERE N_Campo=@N_Campo AND BATTERIA=@Batteria"
-                                    StipendiT = StipendiT & " AND Gara=@Gara AND Pettorale=@Pettorale AND SERIE=@Serie"
+                                    SqlEP = "SELECT * FROM RISULTATI WHERE N_Campo=@N_Campo AND BATTERIA=@Batteria"
+                                    SqlEP = SqlEP & " AND Gara=@Gara AND Pettorale=@Pettorale AND SERIE=@Serie"
 
 
                                     If GloEPMode = 0 Then
@@ -137,7 +137,7 @@ Partial Public Class principale
                                         Dim aOleDbConnection As OleDbConnection = New OleDbConnection(aConnectionStringEP)
                                         m_cmd1.Connection = aOleDbConnection
                                         m_cmd1.CommandType = CommandType.Text
-                                        m_cmd1.CommandText = StipendiT
+                                        m_cmd1.CommandText = SqlEP
                                         m_cmd1.Parameters.Clear()
                                         m_cmd1.Parameters.AddWithValue("@N_Campo", dataSet.Tables("programmaep" & riga1).Rows(0)("N_Campo"))
                                         m_cmd1.Parameters.AddWithValue("@Batteria", dataSet.Tables("programmaep" & riga1).Rows(0)("Batteria"))
@@ -160,14 +160,14 @@ Partial Public Class principale
                                         End If
                                         aOleDbConnection.Close()
                                     Else
-                                        Dim GloProgressivoStringSQL As String = "server=localhost;database=EP0001;user id=epuser;password=<password>;port=3306;SslMode=none;UseCompression=True"
-                                        Dim myConnectionEPSQL As New MySqlConnection(GloProgressivoStringSQL)
+                                        Dim ConnectionStringEPSQL As String = "server=localhost;database=EP0001;user id=epuser;password=<password>;port=3306;SslMode=none;UseCompression=True"
+                                        Dim myConnectionEPSQL As New MySqlConnection(ConnectionStringEPSQL)
                                         Dim dttableprogep As DataTable
                                         Dim daprogep As MySqlDataAdapter
 
                                         daprogep = New MySqlDataAdapter()
 
-                                        daprogep.SelectCommand = New MySqlCommand(StipendiT, myConnectionEPSQL)
+                                        daprogep.SelectCommand = New MySqlCommand(SqlEP, myConnectionEPSQL)
                                         daprogep.SelectCommand.Parameters.AddWithValue("@N_Campo", dataSet.Tables("programmaep" & riga1).Rows(0)("N_Campo"))
                                         daprogep.SelectCommand.Parameters.AddWithValue("@Batteria", dataSet.Tables("programmaep" & riga1).Rows(0)("Batteria"))
                                         daprogep.SelectCommand.Parameters.AddWithValue("@Gara", dataSet.Tables(0).Rows(riga)(1))

@@ -160,12 +160,12 @@ Partial Public Class principale
                     sqlinserisciClassSpec = Microsoft.VisualBasic.Left(sqlinserisciClassSpec, sqlinserisciClassSpec.Length - 3)
                 End If
 
-                Dim scmd_5 As MySqlCommand
+                Dim scmd As MySqlCommand
                 ' One statement inserts or updates every row in the window. A failure is logged
                 ' once, for the whole batch.
-                scmd_5 = New MySqlCommand(ssql & sqlUpdate, mysql_conn)
-                scmd_5.Parameters.AddRange(parametri.ToArray)
-                scmd_5.ExecuteNonQuery()
+                scmd = New MySqlCommand(ssql & sqlUpdate, mysql_conn)
+                scmd.Parameters.AddRange(parametri.ToArray)
+                scmd.ExecuteNonQuery()
                 If (sqlClassSpec.Trim <> "" And sqlinserisciClassSpec.Trim <> "" And sqlUpdateClassSpec <> "") Then
                 End If
             End If
@@ -236,10 +236,10 @@ Partial Public Class principale
                     ssql = ssql & ") VALUES ("
                     ssql = ssql & inserisci & ")"
 
-                    Dim scmd_5 As MySqlCommand
-                    scmd_5 = New MySqlCommand(ssql, mysql_conn)
-                    scmd_5.Parameters.AddRange(parametri.ToArray)
-                    scmd_5.ExecuteNonQuery()
+                    Dim scmd As MySqlCommand
+                    scmd = New MySqlCommand(ssql, mysql_conn)
+                    scmd.Parameters.AddRange(parametri.ToArray)
+                    scmd.ExecuteNonQuery()
                 Next
                 mysql_conn.Close()
                 connessione.Close()

@@ -13,7 +13,7 @@ Partial Public Class principale
 
         ' Elf is bounded to 160 because indexes 1..160 map one to one to the file records.
         Dim Elf(160) As Elf
-        Dim resto As Integer
+        Dim campo As Integer
         Dim ListaPiattelliST As String
 
         elaborazione.Text = "Lettura elfipa.txt"
@@ -41,14 +41,14 @@ Partial Public Class principale
 
             ListaPiattelliST = ""
 
-            For resto = 1 To 16
+            For campo = 1 To 16
                 Dim iniziocampo As Integer
                 'Estraggo i dati solo se i rispettivi tiratori sono abilitati
-                If GloElfipaAbil(resto) = 1 Then
+                If GloElfipaAbil(campo) = 1 Then
                     ' Each of the 16 fields owns 10 consecutive records of elfipa.txt. For field
-                    ' resto the header record is iniziocampo+9; example: resto 3 gives iniziocampo
+                    ' campo the header record is iniziocampo+9; example: campo 3 gives iniziocampo
                     ' 20 and header record 29.
-                    iniziocampo = (resto - 1) * 10
+                    iniziocampo = (campo - 1) * 10
                     ricevuto = Elf(iniziocampo + 9).Ricevuto
                     inviato = Elf(iniziocampo + 9).Inviato
 
@@ -66,7 +66,7 @@ Partial Public Class principale
 
 
                     If attivalog.Checked = True Then
-                        WriteToFile("Numero Gara: " & NumeroGara.ToString & " - GloElfipaAbil: " & resto.ToString)
+                        WriteToFile("Numero Gara: " & NumeroGara.ToString & " - GloElfipaAbil: " & campo.ToString)
                     End If
 
                     If NumeroGara = 0 Then
@@ -143,7 +143,7 @@ Partial Public Class principale
                             SqlBatterie = "SELECT * FROM BATTERIE WHERE ANNO='" & Now.Date.Year.ToString.Trim & "' AND GARA=" & NumeroGara
                             ' CAMPO is the field number 1..16 taken from the scoreboard position,
                             ' and GIORNO is compared as text.
-                            SqlBatterie = SqlBatterie & " AND GIORNO='" & Giorno_gara & "' AND CAMPO=" & resto & " AND BATTERIA=" & NumeroBatteria
+                            SqlBatterie = SqlBatterie & " AND GIORNO='" & Giorno_gara & "' AND CAMPO=" & campo & " AND BATTERIA=" & NumeroBatteria
 
                             'CARICO DATI DELLA BATTERIA
                             '----------------------------------------------------------------------

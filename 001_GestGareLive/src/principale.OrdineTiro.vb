@@ -213,9 +213,9 @@ Partial Public Class principale
                             Next
                         Next
 
-                        Dim ofipdf = codicelicenza + "-" + ds3.Tables(0).Rows(i)(0).ToString + "-" + ds3.Tables(0).Rows(i)(1).ToString + "-" + j.ToString + ".pdf"
+                        Dim nomefilepdf = codicelicenza + "-" + ds3.Tables(0).Rows(i)(0).ToString + "-" + ds3.Tables(0).Rows(i)(1).ToString + "-" + j.ToString + ".pdf"
 
-                        Dim writer = New PdfWriter(ofipdf)
+                        Dim writer = New PdfWriter(nomefilepdf)
                         Dim pdfDoc = New PdfDocument(writer)
                         Dim doc = New Document(pdfDoc)
 
@@ -259,9 +259,9 @@ Partial Public Class principale
                             For k = 0 To dt2.Rows.Count - 1
                                 i4 += 1
                                 If prima = True Then
-                                    Dim logojourn As String = Application.StartupPath + "/" + "STUDIO-ESEMPIO.jpg"
-                                    Dim imagein As Single = 50
-                                    Dim imageins As Image = New Image(ImageDataFactory.Create(logojourn))
+                                    Dim logo As String = Application.StartupPath + "/" + "STUDIO-ESEMPIO.jpg"
+                                    Dim larghezzalogo As Single = 50
+                                    Dim immaginelogo As Image = New Image(ImageDataFactory.Create(logo))
                                     If prima = True And k <> 0 Then
                                         Dim cellnome0 As Cell = New Cell(1, uu * 3).Add(New Paragraph("==============================").SetFontSize(8)).SetBorder(iText.Layout.Borders.Border.NO_BORDER)
                                         col3.AddCell(cellnome0)
@@ -275,7 +275,7 @@ Partial Public Class principale
                                     col3.SetFont(carattere)
                                     col3.SetFontSize(12)
 
-                                    Dim cellimagesocieta As Cell = New Cell(1, uu * 3).Add(imageins.SetWidth(imagein)).SetBorder(iText.Layout.Borders.Border.NO_BORDER)
+                                    Dim cellimagesocieta As Cell = New Cell(1, uu * 3).Add(immaginelogo.SetWidth(larghezzalogo)).SetBorder(iText.Layout.Borders.Border.NO_BORDER)
                                     col3.AddCell(cellimagesocieta)
 
                                     Dim cellnomeevento As Cell = New Cell(1, uu * 3).Add(New Paragraph(nomesocieta + " - " + nomeevento).SetFont(carattere).SetFixedLeading(10).SetFontSize(12)).SetBorder(iText.Layout.Borders.Border.NO_BORDER)
@@ -350,17 +350,17 @@ Partial Public Class principale
                         'FINE CREAZIONE FILE Ordine DI TIRO PDF DA CARICARE SU FTP DI GESTGARE LIVE
 
                         'CARICAMENTO FILE Ordine DI TIRO SU FTP DI GESTGARE-LIVE
-                        Dim requestx As FtpWebRequest = DirectCast(FtpWebRequest.Create("ftp://live-server.example/liveresults/odt/" + ofipdf), FtpWebRequest)
+                        Dim request As FtpWebRequest = DirectCast(FtpWebRequest.Create("ftp://live-server.example/liveresults/odt/" + nomefilepdf), FtpWebRequest)
                         Dim connection_string As String = "server=" & "live-server.example" & ";" + "database=impostazioni;user id=root;password=<DB_PASSWORD>;port=3306;SslMode=Required;UseCompression=True;allowLoadLocalInfile=False;POOLING=FALSE"
                         Dim conn As New MySqlConnection(connection_string)
                         Try
-                            requestx.Method = WebRequestMethods.Ftp.UploadFile
-                            requestx.Credentials = New NetworkCredential("administrator", "<FTP_PASSWORD>")
-                            requestx.EnableSsl = True
-                            Dim buffer As Byte() = File.ReadAllBytes(ofipdf)
+                            request.Method = WebRequestMethods.Ftp.UploadFile
+                            request.Credentials = New NetworkCredential("administrator", "<FTP_PASSWORD>")
+                            request.EnableSsl = True
+                            Dim buffer As Byte() = File.ReadAllBytes(nomefilepdf)
 
-                            requestx.ContentLength = buffer.Length
-                            Using dataStream As Stream = requestx.GetRequestStream()
+                            request.ContentLength = buffer.Length
+                            Using dataStream As Stream = request.GetRequestStream()
                                 dataStream.Write(buffer, 0, buffer.Length)
                                 dataStream.Close()
                                 conn.Open()
@@ -372,7 +372,7 @@ Partial Public Class principale
                                 cmd.Parameters.AddWithValue("@anno", ds3.Tables(0).Rows(i)(0).ToString)
                                 cmd.Parameters.AddWithValue("@gara", ds3.Tables(0).Rows(i)(1).ToString)
                                 cmd.Parameters.AddWithValue("@giorno", j)
-                                cmd.Parameters.AddWithValue("@pdf", ofipdf)
+                                cmd.Parameters.AddWithValue("@pdf", nomefilepdf)
                                 cmd.ExecuteNonQuery()
                             End Using
                         Catch ex As Exception

@@ -24,7 +24,7 @@ Partial Public Class principale
             Dim xStringaConnessione As String
             xStringaConnessione = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase
             Dim data As DateTime = Now
-            Dim xConnessione185 As New OleDb.OleDbConnection(xStringaConnessione)
+            Dim xConnessione As New OleDb.OleDbConnection(xStringaConnessione)
 
             'preparo lettura dati
 
@@ -37,11 +37,11 @@ Partial Public Class principale
 
             Dim ds1 As New DataSet
             Dim da1 As New OleDb.OleDbDataAdapter
-            Dim comandosqlExcel As New OleDb.OleDbCommand
-            comandosqlExcel.Connection = xConnessione185
-            comandosqlExcel.CommandType = CommandType.Text
-            comandosqlExcel.CommandText = xsql
-            da1.SelectCommand = comandosqlExcel
+            Dim comandosql As New OleDb.OleDbCommand
+            comandosql.Connection = xConnessione
+            comandosql.CommandType = CommandType.Text
+            comandosql.CommandText = xsql
+            da1.SelectCommand = comandosql
             da1.Fill(ds1, "programma")
             If ds1.Tables(0).Rows.Count > 0 Then
 
@@ -174,10 +174,10 @@ Partial Public Class principale
                 Next
             End If
             xsql = "select * from programma where  programma.data_inizio <= #" & generale.prepara_data_now(Now) & "# and programma.data_fine >= #" & generale.prepara_data_now(Now) & "# "
-            comandosqlExcel.Connection = xConnessione185
-            comandosqlExcel.CommandType = CommandType.Text
-            comandosqlExcel.CommandText = xsql
-            da1.SelectCommand = comandosqlExcel
+            comandosql.Connection = xConnessione
+            comandosql.CommandType = CommandType.Text
+            comandosql.CommandText = xsql
+            da1.SelectCommand = comandosql
             da1.Fill(ds1, "programma1")
             If ds1.Tables("programma1").Rows.Count > 0 Then
                 If xconn2.State = 0 Then
@@ -196,7 +196,7 @@ Partial Public Class principale
 
             End If
 
-            xConnessione185.Close()
+            xConnessione.Close()
 
             leggi_aggiorna_visualizzazione_orari()
 
@@ -228,7 +228,7 @@ Partial Public Class principale
         Dim xStringaConnessione As String
         xStringaConnessione = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase
         Dim data As DateTime = Now
-        Dim xConnessione185 As New OleDb.OleDbConnection(xStringaConnessione)
+        Dim xConnessione As New OleDb.OleDbConnection(xStringaConnessione)
         Dim data2 As Date
         data2 = Now
 
@@ -246,11 +246,11 @@ Partial Public Class principale
 
             Dim ds1 As New DataSet
             Dim da1 As New OleDb.OleDbDataAdapter
-            Dim comandosqlExcel As New OleDb.OleDbCommand
-            comandosqlExcel.Connection = xConnessione185
-            comandosqlExcel.CommandType = CommandType.Text
-            comandosqlExcel.CommandText = xsql
-            da1.SelectCommand = comandosqlExcel
+            Dim comandosql As New OleDb.OleDbCommand
+            comandosql.Connection = xConnessione
+            comandosql.CommandType = CommandType.Text
+            comandosql.CommandText = xsql
+            da1.SelectCommand = comandosql
             da1.Fill(ds1, "programma")
             If ds1.Tables(0).Rows.Count > 0 Then
 
@@ -264,7 +264,7 @@ Partial Public Class principale
                     mySqlComm = Nothing
                 Next
             End If
-            xConnessione185.Close()
+            xConnessione.Close()
 
         Catch ex As Exception
             Dim elemento As New ListViewItem()
@@ -288,7 +288,7 @@ Partial Public Class principale
         Dim xStringaConnessione As String
         xStringaConnessione = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & xDataBase
         Dim data As DateTime = Now
-        Dim xConnessione185 As New OleDb.OleDbConnection(xStringaConnessione)
+        Dim xConnessione As New OleDb.OleDbConnection(xStringaConnessione)
 
         Dim xconn2 As MySqlConnection
         Dim stringaconnessione As String
@@ -304,11 +304,11 @@ Partial Public Class principale
 
             Dim ds1 As New DataSet
             Dim da1 As New OleDb.OleDbDataAdapter
-            Dim comandosqlExcel As New OleDb.OleDbCommand
-            comandosqlExcel.Connection = xConnessione185
-            comandosqlExcel.CommandType = CommandType.Text
-            comandosqlExcel.CommandText = xsql
-            da1.SelectCommand = comandosqlExcel
+            Dim comandosql As New OleDb.OleDbCommand
+            comandosql.Connection = xConnessione
+            comandosql.CommandType = CommandType.Text
+            comandosql.CommandText = xsql
+            da1.SelectCommand = comandosql
             da1.Fill(ds1, "programma")
             If ds1.Tables(0).Rows.Count > 0 Then
 
@@ -325,7 +325,7 @@ Partial Public Class principale
 
 
             End If
-            xConnessione185.Close()
+            xConnessione.Close()
 
         Catch ex As Exception
             Dim elemento As New ListViewItem()

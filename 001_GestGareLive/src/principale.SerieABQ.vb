@@ -99,17 +99,17 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
                     sql = sql & " Campo = @campo and "
                     sql = sql & " Batteria = @batteria and "
                     sql = sql & " Serie = @serie"
-                    Dim oldadaptervecchio = New MySqlDataAdapter
-                    oldadaptervecchio.SelectCommand = New MySqlCommand(sql, cnnlive)
-                    oldadaptervecchio.SelectCommand.Parameters.AddWithValue("@anno", datasetaccess.Tables(0).Rows(conteggio).Item(0))
-                    oldadaptervecchio.SelectCommand.Parameters.AddWithValue("@gara", datasetaccess.Tables(0).Rows(conteggio).Item(1))
-                    oldadaptervecchio.SelectCommand.Parameters.AddWithValue("@datag", convertidata(datasetaccess.Tables(0).Rows(conteggio).Item(2).ToString))
-                    oldadaptervecchio.SelectCommand.Parameters.AddWithValue("@giorno", datasetaccess.Tables(0).Rows(conteggio).Item(3))
-                    oldadaptervecchio.SelectCommand.Parameters.AddWithValue("@campo", datasetaccess.Tables(0).Rows(conteggio).Item(4))
-                    oldadaptervecchio.SelectCommand.Parameters.AddWithValue("@batteria", datasetaccess.Tables(0).Rows(conteggio).Item(5))
-                    oldadaptervecchio.SelectCommand.Parameters.AddWithValue("@serie", datasetaccess.Tables(0).Rows(conteggio).Item(7).ToString)
+                    Dim adaptervecchio = New MySqlDataAdapter
+                    adaptervecchio.SelectCommand = New MySqlCommand(sql, cnnlive)
+                    adaptervecchio.SelectCommand.Parameters.AddWithValue("@anno", datasetaccess.Tables(0).Rows(conteggio).Item(0))
+                    adaptervecchio.SelectCommand.Parameters.AddWithValue("@gara", datasetaccess.Tables(0).Rows(conteggio).Item(1))
+                    adaptervecchio.SelectCommand.Parameters.AddWithValue("@datag", convertidata(datasetaccess.Tables(0).Rows(conteggio).Item(2).ToString))
+                    adaptervecchio.SelectCommand.Parameters.AddWithValue("@giorno", datasetaccess.Tables(0).Rows(conteggio).Item(3))
+                    adaptervecchio.SelectCommand.Parameters.AddWithValue("@campo", datasetaccess.Tables(0).Rows(conteggio).Item(4))
+                    adaptervecchio.SelectCommand.Parameters.AddWithValue("@batteria", datasetaccess.Tables(0).Rows(conteggio).Item(5))
+                    adaptervecchio.SelectCommand.Parameters.AddWithValue("@serie", datasetaccess.Tables(0).Rows(conteggio).Item(7).ToString)
                     Dim datatablevecchio = New DataTable
-                    oldadaptervecchio.Fill(datatablevecchio)
+                    adaptervecchio.Fill(datatablevecchio)
 
                     If datatablevecchio.Rows.Count = 0 Then
                         sql = "insert into risultatitestata (Anno, Gara, DataG, Giorno, Campo, Batteria, BatteriaInternet, Serie, Orario, Squadra, MattinaPomeriggio, GruppoFinaleISSF) VALUES ("
@@ -157,7 +157,7 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
                     Else
                         i = datatablevecchio.Rows(0).Item(0)
                     End If
-                    oldadaptervecchio.Dispose()
+                    adaptervecchio.Dispose()
                     stringa_insert_riga = "Insert Into risultatiriga (Progressivo, ProgressivoIscr, Reiscrizione, Posizione, Pettorale, Piattelli, TotaleBuoni, RisultatoPrecedente, TotalePiattelli, Flag1, Flag2, Flag3, FlagS, FlagStato) VALUES "
                     stringa_insert_riga_values = stringa_insert_riga_values & "(" & i.ToString & " , @iscr" & conteggio.ToString & " , @reiscr" & conteggio.ToString & " , "
                     comandoinsert2.Parameters.AddWithValue("@iscr" & conteggio.ToString, datasetaccess.Tables(0).Rows(conteggio).Item(12))

@@ -55,18 +55,18 @@ Partial Public Class principale
 
 
             Dim dataSet2 As New DataSet
-            Dim additore2 As New OleDbDataAdapter
+            Dim dataadapter2 As New OleDbDataAdapter
             Dim commanddb2 As New OleDbCommand
 
             commanddb2.Connection = ConnessioneRemota
             commanddb2.CommandType = CommandType.Text
             commanddb2.CommandText = query
 
-            additore2.SelectCommand = commanddb2
+            dataadapter2.SelectCommand = commanddb2
 
             Dim anno_precedente As Integer = 0
             Dim gara_precedente As Integer = 0
-            additore2.Fill(dataSet2, "programma")
+            dataadapter2.Fill(dataSet2, "programma")
             If dataSet2.Tables(0).Rows.Count > 0 Then
                 leggi_risultati_new()
                 ConnessioneMysql.Open()
