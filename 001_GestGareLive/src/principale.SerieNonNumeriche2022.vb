@@ -16,7 +16,7 @@ Partial Public Class principale
 
         ConnS = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & Me.xDataBase
         ora = Now
-        Dim ConnessioneRemota As OleDbConnection = New OleDbConnection(ConnS)
+        Dim ConnessioneAccess As OleDbConnection = New OleDbConnection(ConnS)
         Dim orario_partenza As Date
         orario_partenza = Now
         elaborazione.Text = "Importazione risultati ..."
@@ -58,7 +58,7 @@ Partial Public Class principale
             Dim dataadapter2 As New OleDbDataAdapter
             Dim commanddb2 As New OleDbCommand
 
-            commanddb2.Connection = ConnessioneRemota
+            commanddb2.Connection = ConnessioneAccess
             commanddb2.CommandType = CommandType.Text
             commanddb2.CommandText = query
 
@@ -275,10 +275,10 @@ Partial Public Class principale
                     query = query & " Batteria = ? and "
                     query = query & " Serie = ? and "
                     query = query & " Squadra = ?  "
-                    If ConnessioneRemota.State = ConnectionState.Closed Then
-                        ConnessioneRemota.Open()
+                    If ConnessioneAccess.State = ConnectionState.Closed Then
+                        ConnessioneAccess.Open()
                     End If
-                    comm2 = New OleDbCommand(query, ConnessioneRemota)
+                    comm2 = New OleDbCommand(query, ConnessioneAccess)
                     comm2.Parameters.AddWithValue("@Anno", dataSet2.Tables(0).Rows(conta)(0))
                     comm2.Parameters.AddWithValue("@Gara", dataSet2.Tables(0).Rows(conta)(1))
                     comm2.Parameters.AddWithValue("@Giorno", dataSet2.Tables(0).Rows(conta)(3))
@@ -314,7 +314,7 @@ Partial Public Class principale
             elemento.SubItems.Add("ERROR - " & e.Message)
             elaborazioni.Items.Add(elemento)
             scrivilogerrori(elaborazioni.Items.Item(elaborazioni.Items.Count - 1).Text, CDate(elaborazioni.Items.Item(elaborazioni.Items.Count - 1).SubItems(1).Text), elaborazioni.Items.Item(elaborazioni.Items.Count - 1).SubItems(2).Text, elaborazioni.Items.Item(elaborazioni.Items.Count - 1).SubItems(3).Text)
-            ConnessioneRemota.Close()
+            ConnessioneAccess.Close()
             If ConnessioneMysql.State = ConnectionState.Open Then ConnessioneMysql.Close()
             Exit Sub
         End Try
@@ -323,7 +323,7 @@ Partial Public Class principale
             ConnessioneMysql.Close()
         End If
 
-        ConnessioneRemota.Close()
+        ConnessioneAccess.Close()
     End Sub
 
     Private Function parametro_mysql(ByVal parametri As List(Of MySqlParameter), ByVal valore As Object) As String
