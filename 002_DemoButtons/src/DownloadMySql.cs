@@ -40,117 +40,113 @@ namespace DemoButtons
                     Application.DoEvents();
                     return;
                 }
+                messaggio.Text = "Download terminato. Decomprimo il file, attendere prego...";
+                Application.DoEvents();
+                string newPath = Application.StartupPath + "/MySql_Zip";
+
+                // A folder left by an earlier installation already holds the files.
+                if (!Directory.Exists(newPath))
+                {
+                    Directory.CreateDirectory(newPath);
+                    ZipFile.ExtractToDirectory(DestinationFilePath, newPath);
+                }
+                messaggio.Text = "File Decompresso, inizio installazione. Attendere prego";
+                Application.DoEvents();
+
+                try
+                {
+                    ExecuteCommand(Application.StartupPath + "\\MySql_Zip\\mysql-8.0.28-winx64\\bin\\mysqld.exe ", "--initialize-insecure --port=3306");
+                }
+                catch (Exception ex)
+                {
+                    MessageBox.Show("Errore Installazione Step 1 " + ex.Message);
+                }
+                try
+                {
+                    ExecuteCommand(Application.StartupPath + "\\MySql_Zip\\mysql-8.0.28-winx64\\bin\\mysqld.exe ", "--install");
+
+                }
+                catch (Exception ex2)
+                {
+                    MessageBox.Show("Errore Installazione Step 2 " + ex2.Message);
+                }
+                try
+                {
+                    // A service already started (by an earlier installation or by sc) is not started again.
+                    ServiceController sc = new ServiceController();
+                    sc.MachineName = Environment.MachineName;
+                    sc.ServiceName = "MySQL";
+                    if (sc.Status == ServiceControllerStatus.Stopped)
+                        sc.Start();
+                    ServiceController controller = new ServiceController
+                        {ServiceName = "MySQL"};
+                    if (controller.Status == ServiceControllerStatus.Stopped)
+                        controller.Start();
+                    
+                    controller.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(10));
+                }
+                catch (Exception ex3)
+                {
+                    MessageBox.Show("Errore avvio servizio MySQL " + ex3.Message);
+                }
+
+                // INZIO SCRIPT MYSQL
+
+                string connStr = "server=localhost;uid=root;port=3306;UseCompression=True;";
+                MySqlConnection conn1 = new MySqlConnection(connStr);
+                try
                 {
 
-                    messaggio.Text = "Download terminato. Decomprimo il file, attendere prego...";
-                    Application.DoEvents();
-                    string fileZipPath = DestinationFilePath;
-                    string newPath = Application.StartupPath + "/MySql_Zip";
+                    conn1.Open();
+                    string queryschema = "SELECT SCHEMA_NAME FROM INFORMATION_SCHEMA.SCHEMATA WHERE SCHEMA_NAME = 'gestpremi'";
+                    MySqlDataAdapter daschema = new MySqlDataAdapter();
 
-                    // A folder left by an earlier installation already holds the files.
-                    if (!Directory.Exists(newPath))
+                    daschema.SelectCommand = new MySqlCommand(queryschema, conn1);
+                    DataTable schema = new DataTable();
+                    daschema.Fill(schema);
+                    if (schema.Rows.Count == 0)
                     {
-                        Directory.CreateDirectory(newPath);
-                        ZipFile.ExtractToDirectory(fileZipPath, newPath);
-                    }
-                    messaggio.Text = "File Decompresso, inizio installazione. Attendere prego";
-                    Application.DoEvents();
+                        //Il database non esiste, lo creiamo
+                        var script = File.ReadAllText(Application.StartupPath + "/scriptgestpremi.sql");
 
-                    try
-                    {
-                        ExecuteCommand(Application.StartupPath + "\\MySql_Zip\\mysql-8.0.28-winx64\\bin\\mysqld.exe ", "--initialize-insecure --port=3306");
-                    }
-                    catch (Exception ex)
-                    {
-                        _ = MessageBox.Show("Errore Installazione Step 1 " + ex.Message);
-                    }
-                    try
-                    {
-                        ExecuteCommand(Application.StartupPath + "\\MySql_Zip\\mysql-8.0.28-winx64\\bin\\mysqld.exe ", "--install");
+                        var s = new MySqlScript(conn1);
+
+                        s.Query = script;
+                        s.Delimiter = "$$"; 
+                        s.Execute();
+
+                        string queryutente = "CREATE USER 'gestgareroot'@'localhost' IDENTIFIED BY '<MYSQL_USER_PASSWORD>';";
+                        eseguiquery(queryutente, conn1);
+
+                        queryutente = "GRANT ALL PRIVILEGES ON *.* TO 'gestgareroot'@'localhost'";
+                        eseguiquery(queryutente, conn1);
 
                     }
-                    catch (Exception ex2)
-                    {
-                        _ = MessageBox.Show("Errore Installazione Step 2 " + ex2.Message);
-                    }
-                    try
-                    {
-                        // A service already started (by an earlier installation or by sc) is not started again.
-                        ServiceController sc = new ServiceController();
-                        sc.MachineName = Environment.MachineName;
-                        sc.ServiceName = "MySQL";
-                        if (sc.Status == ServiceControllerStatus.Stopped)
-                            sc.Start();
-                        ServiceController controller = new ServiceController
-                            {ServiceName = "MySQL"};
-                        if (controller.Status == ServiceControllerStatus.Stopped)
-                            controller.Start();
-                        
-                        controller.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(10));
-                    }
-                    catch (Exception ex3)
-                    {
-                        _ = MessageBox.Show("Errore avvio servizio MySQL " + ex3.Message);
-                    }
 
-                    // INZIO SCRIPT MYSQL
-
-                    string connStr = "server=localhost;uid=root;port=3306;UseCompression=True;";
-                    MySqlConnection conn1 = new MySqlConnection(connStr);
-                    try
-                    {
-
-                        conn1.Open();
-                        string query5 = "SELECT SCHEMA_NAME FROM INFORMATION_SCHEMA.SCHEMATA WHERE SCHEMA_NAME = 'gestpremi'";
-                        MySqlDataAdapter dascript5 = new MySqlDataAdapter();
-
-                        dascript5.SelectCommand = new MySqlCommand(query5, conn1);
-                        DataTable schema = new DataTable();
-                        dascript5.Fill(schema);
-                        if (schema.Rows.Count == 0)
-                        {
-                            //Il database non esiste, lo creiamo
-                            var script = File.ReadAllText(Application.StartupPath + "/scriptgestpremi.sql");
-
-                            var s = new MySql.Data.MySqlClient.MySqlScript(conn1);
-
-                            s.Query = script;
-                            s.Delimiter = "$$"; 
-                            s.Execute();
-
-                            string query6 = "CREATE USER 'gestgareroot'@'localhost' IDENTIFIED BY '<MYSQL_USER_PASSWORD>';";
-                            eseguiquery(query6, conn1);
-
-                            query6 = "GRANT ALL PRIVILEGES ON *.* TO 'gestgareroot'@'localhost'";
-                            eseguiquery(query6, conn1);
-
-                        }
-
-                    }
-                    catch (Exception ex)
-                    {
-                        MessageBox.Show(ex.Message);
-                    }
-                    conn1.Close();
-                    IniFile iniFile = new IniFile("premisetup.ini");
-
-                    string ip = AES_Encrypt("localhost", "<AES_PASSPHRASE>");
-                    string utente = AES_Encrypt("root", "<AES_PASSPHRASE>");
-                    string password = AES_Encrypt("", "<AES_PASSPHRASE>");
-                    string porta = AES_Encrypt("3306", "<AES_PASSPHRASE>");
-                    string gg = AES_Encrypt("", "<AES_PASSPHRASE>");
-                    string tributo = AES_Encrypt("", "<AES_PASSPHRASE>");
-
-                    iniFile.Write("IP", ip, "Generale");
-                    iniFile.Write("Utente", utente, "Generale");
-                    iniFile.Write("Password", password, "Generale");
-                    iniFile.Write("Porta", porta, "Generale");
-                    iniFile.Write("GG", gg, "Generale");
-                    iniFile.Write("Tributo", tributo, "Generale");
-
-                    _ = MessageBox.Show("Procedura completata");
-                    Hide();
                 }
+                catch (Exception ex)
+                {
+                    MessageBox.Show(ex.Message);
+                }
+                conn1.Close();
+                IniFile iniFile = new IniFile("premisetup.ini");
+
+                string ip = AES_Encrypt("localhost", "<AES_PASSPHRASE>");
+                string utente = AES_Encrypt("root", "<AES_PASSPHRASE>");
+                string password = AES_Encrypt("", "<AES_PASSPHRASE>");
+                string porta = AES_Encrypt("3306", "<AES_PASSPHRASE>");
+                string gg = AES_Encrypt("", "<AES_PASSPHRASE>");
+                string tributo = AES_Encrypt("", "<AES_PASSPHRASE>");
+
+                iniFile.Write("IP", ip, "Generale");
+                iniFile.Write("Utente", utente, "Generale");
+                iniFile.Write("Password", password, "Generale");
+                iniFile.Write("Porta", porta, "Generale");
+                iniFile.Write("GG", gg, "Generale");
+                iniFile.Write("Tributo", tributo, "Generale");
+
+                MessageBox.Show("Procedura completata");
+                Hide();
             }
                 
         }
@@ -206,7 +202,7 @@ namespace DemoButtons
         private void eseguiquery(string sql, MySqlConnection conn1)
         {
             MySqlCommand cmd = new MySqlCommand(sql, conn1);
-            _ = cmd.ExecuteNonQuery();
+            cmd.ExecuteNonQuery();
         }
         static void ExecuteCommand(string command, string parametri)
         {

@@ -94,7 +94,6 @@ namespace DemoButtons
         {
             for (int i = 0; i <= risultati.Columns.Count - 1; i++)
             {
-                int columnWidth = risultati.Columns[i].Width;
                 risultati.Columns[i].AutoSizeMode = DataGridViewAutoSizeColumnMode.AllCells;
             }
         }
