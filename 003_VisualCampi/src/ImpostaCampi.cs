@@ -54,7 +54,7 @@ namespace VisualCampi
             testatamonitor.Text = inifile.Read("Monitor" + monitorselezionato);
 
             // Enabled fields are stored as a comma list of checkbox numbers, e.g. "1,4,12" checks
-            // campo1, campo4 and campo12.
+            // casella, campo4 and campo12.
             string[] campiabilitatimonitor = campodefinitivo.Split(',');
 
 
@@ -62,10 +62,10 @@ namespace VisualCampi
             // "2".
             for (int c = 0; c < 16; c++)
             {
-                CheckBox campo1 = (CheckBox)this.Controls["campo" + (c + 1).ToString().Trim()];
+                CheckBox casella = (CheckBox)this.Controls["campo" + (c + 1).ToString().Trim()];
 
-                campo1.Checked = false;
-                campo1.Text = (c + 1).ToString().Trim();
+                casella.Checked = false;
+                casella.Text = (c + 1).ToString().Trim();
             }
 
            // An empty stored value would split into one empty entry, so the loop is skipped rather
@@ -73,11 +73,11 @@ namespace VisualCampi
            for (int c = 0; c < campiabilitatimonitor.Length && campodefinitivo!=""; c++)
             {
                 // Entries with no matching checkbox, such as "17" or text, are ignored.
-                CheckBox campo1 = this.Controls["campo" + campiabilitatimonitor[c].Trim()] as CheckBox;
+                CheckBox casella = this.Controls["campo" + campiabilitatimonitor[c].Trim()] as CheckBox;
 
-                if (campo1 != null)
+                if (casella != null)
                 {
-                    campo1.Checked = true;
+                    casella.Checked = true;
                 }
 
             }
@@ -89,8 +89,8 @@ namespace VisualCampi
             string campodefinitivo = "";
             for (int c = 0; c < 16; c++)
             {
-                CheckBox campo1 = (CheckBox)this.Controls["campo" + (c + 1).ToString().Trim()];
-                if (campo1.Checked)
+                CheckBox casella = (CheckBox)this.Controls["campo" + (c + 1).ToString().Trim()];
+                if (casella.Checked)
                 {
                     // Builds "1,4,12," and the trailing comma is cut off before writing.
                     campodefinitivo += (c + 1).ToString() + ",";
@@ -130,7 +130,6 @@ namespace VisualCampi
         {
             IniFile inifile = new IniFile("SetupVC.ini");
             //Leggo path dal del file di setup in INI
-            Global.path = inifile.Read("Path", "Generale");
             Global.path = inifile.Read("Path", "Generale");
             Global.elvanix = inifile.Read("Elvanix", "Generale");
             bool  autostart = false;

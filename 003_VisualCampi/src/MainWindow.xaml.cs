@@ -1,5 +1,4 @@
 using System;
-using System.Collections.Generic;
 using System.Data;
 using System.Diagnostics;
 using System.Drawing;
@@ -32,16 +31,12 @@ namespace VisualCampi
 
         public string path;
         public string[] stati = new string[30];
-        private System.Windows.Forms.Label[] lCampo;
-        private System.Windows.Forms.CheckBox[] chAbil;
-        private System.Windows.Controls.Image[] iStato;
         public static DispatcherTimer dispatcherTimer;
         public static DispatcherTimer TimeDatiGara;
         public static PiattelliClass[] block = new PiattelliClass[160];
         public static PiattelliClassNew[] lettura = new PiattelliClassNew[160];
         public static GaraClass[] letturagara = new GaraClass[100];
         public static classifichelettura[] classifichelette = new classifichelettura[100];
-        object form;
 
         public MainWindow()
         {
@@ -142,17 +137,13 @@ namespace VisualCampi
             if (System.IO.File.Exists(Global.elvanix + "\\LogHSTCPServiceClassifiche.txt"))
             {
                 String[] righe = System.IO.File.ReadAllLines(Global.elvanix + "\\LogHSTCPServiceClassifiche.txt");
-                List<String> strlist = new List<String>();
-                foreach (String tmp in righe)
-                    strlist.Add(tmp);
-                int iter = 0;
-                for (int i = 0; i < strlist.Count; i++)
+                for (int i = 0; i < righe.Length; i++)
                 {
                     // Each line may hold several records separated by '|', and each record's
                     // fields are separated by '{'. For example "C{12{3{7{Finale" gives Anno 7,
                     // Gara 12, Gruppo 3, Descrizione "Finale". The file order is not the column
                     // order.
-                    String[] str = strlist[i].Split('|');
+                    String[] str = righe[i].Split('|');
                     for (int j = 0; j < str.Length; j++)
                     {
 
@@ -203,7 +194,7 @@ namespace VisualCampi
                 startInfo.CreateNoWindow = false;
                 // Neither process is waited for. The service may therefore not be registered yet
                 // when the controller below queries its status.
-                Process process = System.Diagnostics.Process.Start(startInfo);
+                System.Diagnostics.Process.Start(startInfo);
 
                 ProcessStartInfo startInfo2 = new ProcessStartInfo();
                 startInfo2.FileName = "netsh ";
@@ -212,17 +203,17 @@ namespace VisualCampi
                 startInfo2.RedirectStandardOutput = true;
                 startInfo2.Verb = "runas";
                 startInfo2.Arguments = "advfirewall firewall add rule name=\"HSTCPRule\" dir=in program=\"" + System.Windows.Forms.Application.StartupPath + "\\HSTCPService.exe\" profile=any action=allow";
-                Process process2 = System.Diagnostics.Process.Start(startInfo2);
+                System.Diagnostics.Process.Start(startInfo2);
 
-                ServiceController controllerr = new ServiceController();
-                controllerr.ServiceName = "HSTCPService";
+                ServiceController controller = new ServiceController();
+                controller.ServiceName = "HSTCPService";
 
                 // Start is called only when the service is neither running nor already starting,
                 // because ServiceController.Start throws InvalidOperationException on a service
                 // that is already running.
-                if (controllerr.Status != ServiceControllerStatus.Running && controllerr.Status != ServiceControllerStatus.StartPending)
+                if (controller.Status != ServiceControllerStatus.Running && controller.Status != ServiceControllerStatus.StartPending)
                 {
-                    controllerr.Start();
+                    controller.Start();
                 }
             }
             else
@@ -374,7 +365,6 @@ namespace VisualCampi
             {
                 IniFile ini = new IniFile("SetupVC.ini");
                 Global.path = ini.Read("Path", "Generale");
-                Global.path = ini.Read("Path", "Generale");
                 Global.elvanix = ini.Read("Elvanix", "Generale");
                 Global.lingua = ini.Read("Lingua", "Generale");
                 bool autost;
@@ -472,13 +462,9 @@ namespace VisualCampi
         /// </summary>
         private void leggidatigara()
         {
-            List<String> strlist = new List<String>();
             try
             {
                 String[] righe = System.IO.File.ReadAllLines(Global.elvanix + "\\LogHSTCPServiceGara.txt");
-                foreach (String tmp in righe)
-                    strlist.Add(tmp);
-                GaraClass lettura = new GaraClass();
                 for (int k = 0; k < 100; k++)
                 {
                     if (letturagara[k] == null)
@@ -498,9 +484,9 @@ namespace VisualCampi
                     letturagara[k].tt2 = "";
                     letturagara[k].tt3 = "";
                 }
-                for (int i = 0; i < strlist.Count; i++)
+                for (int i = 0; i < righe.Length; i++)
                 {
-                    String[] str = strlist[i].Split('|');
+                    String[] str = righe[i].Split('|');
                     for (int j = 0; j < str.Length; j++)
                     {
 
@@ -550,15 +536,9 @@ namespace VisualCampi
             {
                 return;
             }
-            Stopwatch _stopwatch = new Stopwatch();
-            _stopwatch.Start();
-            List<String> strlist = new List<String>();
             try
             {
                 String[] righe = System.IO.File.ReadAllLines(Global.elvanix + "\\LogHSTCPService.txt");
-                foreach (String tmp in righe)
-                    strlist.Add(tmp);
-                PiattelliClassNew letturacorrente = new PiattelliClassNew();
                 // All 160 entries are cleared before parsing, so a shooter no longer in the file
                 // disappears from the display on the next tick. The tipo field is not cleared.
                 for (int k = 0; k < 160; k++)
@@ -582,9 +562,9 @@ namespace VisualCampi
                     lettura[k].buoni = "";
                     lettura[k].precedente = "";
                 }
-                for (int i = 0; i < strlist.Count; i++)
+                for (int i = 0; i < righe.Length; i++)
                 {
-                    String[] str = strlist[i].Split('|');
+                    String[] str = righe[i].Split('|');
                     for (int j = 0; j < str.Length; j++)
                     {
 
@@ -627,9 +607,7 @@ namespace VisualCampi
                     }
 
                 }
-                _stopwatch.Stop();
 
-                var speed = _stopwatch.Elapsed;
             }
             catch (Exception ex)
             {
@@ -651,11 +629,7 @@ namespace VisualCampi
             {
                 return;
             }
-            Stopwatch _stopwatch = new Stopwatch();
-            _stopwatch.Start();
-            List<PiattelliClass> strlist = new List<PiattelliClass>();
-            System.Text.Encoding encoding1 = System.Text.Encoding.GetEncoding("iso-8859-1");
-            encoding1 = Encoding.UTF8;
+            System.Text.Encoding encoding1 = Encoding.UTF8;
             int iter = 0;
             try
             {
@@ -695,9 +669,7 @@ namespace VisualCampi
 
                     stream.Close();
                 }
-                _stopwatch.Stop();
 
-                var speed = _stopwatch.Elapsed;
             }
             catch (Exception ex)
             {
@@ -713,7 +685,7 @@ namespace VisualCampi
         /// Opens one display form per configured monitor slot, like autostart does. Pressing it
         /// again opens a second set of forms.
         /// </summary>
-        private void Button_Click(object sender, RoutedEventArgs e)
+        private void avvia(object sender, RoutedEventArgs e)
         {
             PiattelliWinForm[] form = new PiattelliWinForm[16];
 
@@ -737,11 +709,11 @@ namespace VisualCampi
         /// Choosing a settings folder stores it as Path in SetupVC.ini. The settings are then
         /// reloaded even if the dialog was cancelled.
         /// </summary>
-        private void Button_Click_1(object sender, RoutedEventArgs e)
+        private void sceglipercorso(object sender, RoutedEventArgs e)
         {
             using (var fbd = new System.Windows.Forms.FolderBrowserDialog())
             {
-                System.Windows.Forms.DialogResult result = fbd.ShowDialog();
+                fbd.ShowDialog();
                 if (fbd.SelectedPath != "")
                 {
                     IniFile ini = new IniFile("SetupVC.ini");
@@ -844,11 +816,11 @@ namespace VisualCampi
 
         }
 
-        private void Button_Click_3(object sender, RoutedEventArgs e)
+        private void sceglipercorsodati(object sender, RoutedEventArgs e)
         {
             using (var fbd = new System.Windows.Forms.FolderBrowserDialog())
             {
-                System.Windows.Forms.DialogResult result = fbd.ShowDialog();
+                fbd.ShowDialog();
                 if (fbd.SelectedPath != "")
                 {
                     IniFile ini = new IniFile("SetupVC.ini");
@@ -872,7 +844,7 @@ namespace VisualCampi
         /// The button shows the language it switches to. Its current caption therefore decides
         /// which language gets stored and applied.
         /// </summary>
-        private void Button_Click_4(object sender, RoutedEventArgs e)
+        private void cambialingua(object sender, RoutedEventArgs e)
         {
             if ("English".Equals(cambiolingua.Content))
             {
@@ -894,7 +866,7 @@ namespace VisualCampi
             LeggiMonitor();
         }
 
-        private void Button_Click_5(object sender, RoutedEventArgs e)
+        private void salvagrafica(object sender, RoutedEventArgs e)
         {
             // All three group font sizes must be present and parse as integers before anything is
             // saved, because the display forms depend on them. The field and race font sizes and
@@ -957,7 +929,7 @@ namespace VisualCampi
         {
         }
 
-        private void Button_Click_10(object sender, RoutedEventArgs e)
+        private void apriaiuto(object sender, RoutedEventArgs e)
         {
             help aiuto = new help();
             aiuto.ShowDialog();

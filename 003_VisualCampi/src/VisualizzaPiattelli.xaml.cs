@@ -46,14 +46,13 @@ namespace VisualCampi
             creacampi(Convert.ToInt32(contenitore.Width / 2), 0, 0, 0);
             
         }
-        private void creacampi(int sx, int ss, int se, int id)
+        private void creacampi(int sinistra, int alto, int destra, int basso)
         {
-            var ScaleFactor = Math.Max(Screen.PrimaryScreen.WorkingArea.Width / SystemParameters.PrimaryScreenWidth, Screen.PrimaryScreen.WorkingArea.Height / SystemParameters.PrimaryScreenHeight);
             var griglia = new System.Windows.Controls.DataGrid();
             // Each grid is a quarter of the canvas: half its width and half its height.
             griglia.Width = contenitore.Width / 2;
             griglia.Height = contenitore.Height / 2;
-            griglia.Margin = new Thickness(sx, ss, se, id);
+            griglia.Margin = new Thickness(sinistra, alto, destra, basso);
             griglia.Columns.Add(new System.Windows.Controls.DataGridTextColumn { Header = "Pett.", Width = new System.Windows.Controls.DataGridLength(30), FontSize = 48, Binding = new System.Windows.Data.Binding("[Pett.]") });
             griglia.Columns.Add(new System.Windows.Controls.DataGridTemplateColumn { Header = "Tiratore", Width = new System.Windows.Controls.DataGridLength(100), CellTemplate = this.FindResource("ButtonEllipse") as DataTemplate });
 
@@ -72,7 +71,7 @@ namespace VisualCampi
             ss1.Setters.Add(ds2);
             griglia.Style = ss1;
             //! nome griglia
-            griglia.Name = "griglia" + sx.ToString().Trim();
+            griglia.Name = "griglia" + sinistra.ToString().Trim();
 
             //! datatable
             System.Data.DataTable rd = new System.Data.DataTable();
@@ -97,10 +96,10 @@ namespace VisualCampi
                 griglia.Items.Add(rd.DefaultView[i]);
             }
             // One cell style for every cell: red text on a cadet blue background.
-            Style myteststyle = new Style(typeof(System.Windows.Controls.DataGridCell));
-            myteststyle.Setters.Add(new Setter(System.Windows.Controls.DataGrid.BackgroundProperty, System.Windows.Media.Brushes.CadetBlue));
-            myteststyle.Setters.Add(new Setter(System.Windows.Controls.DataGrid.ForegroundProperty, System.Windows.Media.Brushes.Red));
-            griglia.CellStyle = myteststyle;
+            Style stilecella = new Style(typeof(System.Windows.Controls.DataGridCell));
+            stilecella.Setters.Add(new Setter(System.Windows.Controls.DataGrid.BackgroundProperty, System.Windows.Media.Brushes.CadetBlue));
+            stilecella.Setters.Add(new Setter(System.Windows.Controls.DataGrid.ForegroundProperty, System.Windows.Media.Brushes.Red));
+            griglia.CellStyle = stilecella;
 
             contenitore.Children.Add(griglia);
         }
