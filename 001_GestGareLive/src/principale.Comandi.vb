@@ -67,26 +67,26 @@ Partial Public Class principale
     End Sub
 
     Private Sub wd_Tick(sender As Object, e As EventArgs) Handles wd.Tick
-        wd.Enabled = 0
+        wd.Enabled = False
         LeggiWatchDog()
-        wd.Enabled = 1
+        wd.Enabled = True
     End Sub
 
     Private Sub temporizzatore_Tick(sender As Object, e As EventArgs) Handles temporizzatore.Tick
-        temporizzatore.Enabled = 0
+        temporizzatore.Enabled = False
         leggi_risultati_serie_non_numeriche()
         If risultatidue Then leggi_risultati_serie_non_numeriche_2022()
         leggi_risultati_serie_a_b_q()
         aggiorna_stato_batteria()
         recupera_piattelli()
-        temporizzatore.Enabled = 1
+        temporizzatore.Enabled = True
     End Sub
 
     Private Sub timerprogrammaiscrizioni_Tick(sender As Object, e As EventArgs) Handles timerprogrammaiscrizioni.Tick
-        timerprogrammaiscrizioni.Enabled = 0
+        timerprogrammaiscrizioni.Enabled = False
         leggi_aggiorna_programma()
         leggi_iscrizioni()
-        timerprogrammaiscrizioni.Enabled = 1
+        timerprogrammaiscrizioni.Enabled = True
     End Sub
 
     Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click

@@ -277,7 +277,7 @@ Partial Public Class principale
     End Sub
 
     Private Sub timerfast_Tick(sender As Object, e As EventArgs) Handles timerfast.Tick
-        timerfast.Enabled = 0
+        timerfast.Enabled = False
 
         data2 = Now
         data2 = data2.AddDays(2)
@@ -290,12 +290,12 @@ Partial Public Class principale
         End If
         If GloSourceLive = "F" Then leggielfipanew()
         If GloSourceLive = "A" Then leggielfipanew()
-        timerfast.Enabled = 1
+        timerfast.Enabled = True
     End Sub
 
 
     Private Sub timerclassifiche_Tick(sender As Object, e As EventArgs) Handles timerclassifiche.Tick
-        timerclassifiche.Enabled = 0
+        timerclassifiche.Enabled = False
         InitElfipaNew()
         If GareLucchetto Then
             controllo_lucchetto()
@@ -303,13 +303,13 @@ Partial Public Class principale
             importa_classifiche()
             importa_classifiche_squadra()
         End If
-        timerclassifiche.Enabled = 1
+        timerclassifiche.Enabled = True
         controlla_iscrizioni()
 
     End Sub
 
     Private Sub Button6_Click(sender As Object, e As EventArgs) Handles Button6.Click
-        timerclassifiche.Enabled = 0
+        timerclassifiche.Enabled = False
         InitElfipaNew()
         If GareLucchetto Then
             controllo_lucchetto()
@@ -317,7 +317,7 @@ Partial Public Class principale
             importa_classifiche()
             importa_classifiche_squadra()
         End If
-        timerclassifiche.Enabled = 1
+        timerclassifiche.Enabled = True
         controlla_iscrizioni()
     End Sub
 

@@ -323,8 +323,8 @@ Partial Public Class principale
                                 For ht As Integer = ((jk - 1) * 5) + 1 To ((u + jk - 1) * 5) Step 5
                                     Dim cell0 As Cell = New Cell(1, (1)).Add(New Paragraph(dt2.Rows(k)(ht + 2).ToString()))
                                     col3.AddCell(cell0)
-                                    Dim cello1 As Cell = New Cell(1, (1)).Add(New Paragraph(dt2.Rows(k)(ht + 1).ToString()))
-                                    col3.AddCell(cello1)
+                                    Dim cell1 As Cell = New Cell(1, (1)).Add(New Paragraph(dt2.Rows(k)(ht + 1).ToString()))
+                                    col3.AddCell(cell1)
                                     Dim cell2 As Cell = New Cell(1, (1)).Add(New Paragraph(dt2.Rows(k)(ht + 3).ToString()))
                                     col3.AddCell(cell2)
                                 Next

@@ -72,7 +72,7 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
 
 
                 Dim ora As String
-                Dim secondi As String
+                Dim minuti As String
 
 
                 stringa_insert_riga_values = ""
@@ -82,9 +82,9 @@ order by programma.anno, programma.gara, batterie.giorno,batterie.campo,batterie
                 Dim comandoinsert2 = New MySqlCommand
                 Dim aggiornamenti As New List(Of OleDbCommand)
 
-                Dim mm As String = Strings.Right("00" & Now.TimeOfDay.Hours.ToString, 2)
-                secondi = Strings.Right("00" & Now.TimeOfDay.Minutes.ToString, 2)
-                ora = mm & "." & secondi
+                Dim ore As String = Strings.Right("00" & Now.TimeOfDay.Hours.ToString, 2)
+                minuti = Strings.Right("00" & Now.TimeOfDay.Minutes.ToString, 2)
+                ora = ore & "." & minuti
 
                 For conteggio = 0 To datasetaccess.Tables(0).Rows.Count() - 1
                     If cnnlive.State = 0 Then

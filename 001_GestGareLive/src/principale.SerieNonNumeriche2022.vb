@@ -152,14 +152,14 @@ Partial Public Class principale
                         commmysql.CommandText = query
                         commmysql.ExecuteNonQuery()
                         query = "Select LAST_INSERT_ID()"
-                        Dim comm2b As New MySqlDataAdapter
-                        comm2b.SelectCommand = New MySqlCommand(query, ConnessioneMysql)
+                        Dim adapterid As New MySqlDataAdapter
+                        adapterid.SelectCommand = New MySqlCommand(query, ConnessioneMysql)
                         Dim mydatat2 As New DataTable
-                        comm2b.Fill(mydatat2)
+                        adapterid.Fill(mydatat2)
                         If mydatat2.Rows.Count > 0 Then
                             k = CLng(mydatat2.Rows(0).Item(0))
                         End If
-                        comm2b.Dispose()
+                        adapterid.Dispose()
                     Else
                         k = CLng(mydatat.Rows(0).Item(0))
                     End If
