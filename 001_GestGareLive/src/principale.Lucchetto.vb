@@ -80,7 +80,7 @@ Partial Public Class principale
                             ' The timestamp is sent as a "yyyy-MM-dd HH:mm:ss" string, so the
                             ' equality match works at whole-second precision. Two events within
                             ' the same second look identical.
-                            da_programma_centrale.SelectCommand.Parameters.AddWithValue("@dataora", Format(ds.Tables("finegara" & i.ToString.Trim).Rows(0)(3), "yyyy-MM-dd HH:mm:ss").ToString())
+                            da_programma_centrale.SelectCommand.Parameters.AddWithValue("@dataora", Format(ds.Tables("finegara" & i.ToString.Trim).Rows(0)(3), "yyyy-MM-dd HH:mm:ss"))
                             da_programma_centrale.SelectCommand.Parameters.AddWithValue("@tipo", ds.Tables("finegara" & i.ToString.Trim).Rows(0)(2))
                             Dim tabella_lucchetti As New DataTable
                             da_programma_centrale.Fill(tabella_lucchetti)
@@ -102,7 +102,7 @@ Partial Public Class principale
                                 cmd_insert.Parameters.AddWithValue("@anno", ds.Tables(0).Rows(i)(0).ToString)
                                 cmd_insert.Parameters.AddWithValue("@gara", ds.Tables(0).Rows(i)(1).ToString)
                                 cmd_insert.Parameters.AddWithValue("@tipo", ds.Tables("finegara" & i.ToString.Trim).Rows(0)(2))
-                                cmd_insert.Parameters.AddWithValue("@dataora", Format(ds.Tables("finegara" & i.ToString.Trim).Rows(0)(3), "yyyy-MM-dd HH:mm:ss").ToString())
+                                cmd_insert.Parameters.AddWithValue("@dataora", Format(ds.Tables("finegara" & i.ToString.Trim).Rows(0)(3), "yyyy-MM-dd HH:mm:ss"))
                                 cmd_insert.Parameters.AddWithValue("@descrizione", ds.Tables("finegara" & i.ToString.Trim).Rows(0)(4).ToString)
                                 cmd_insert.ExecuteNonQuery()
 
@@ -133,7 +133,7 @@ Partial Public Class principale
                                 cmd_insert.Parameters.AddWithValue("@anno", ds.Tables(0).Rows(i)(0).ToString)
                                 cmd_insert.Parameters.AddWithValue("@gara", ds.Tables(0).Rows(i)(1).ToString)
                                 cmd_insert.Parameters.AddWithValue("@tipo", ds.Tables("finegara" & i.ToString.Trim).Rows(0)(2))
-                                cmd_insert.Parameters.AddWithValue("@dataora", Format(ds.Tables("finegara" & i.ToString.Trim).Rows(0)(3), "yyyy-MM-dd HH:mm:ss").ToString())
+                                cmd_insert.Parameters.AddWithValue("@dataora", Format(ds.Tables("finegara" & i.ToString.Trim).Rows(0)(3), "yyyy-MM-dd HH:mm:ss"))
                                 cmd_insert.Parameters.AddWithValue("@descrizione", ds.Tables("finegara" & i.ToString.Trim).Rows(0)(4).ToString)
                                 cmd_insert.ExecuteNonQuery()
 
@@ -153,7 +153,7 @@ Partial Public Class principale
                                     cmd_insert.Parameters.AddWithValue("@anno", ds.Tables(0).Rows(i)(0).ToString)
                                     cmd_insert.Parameters.AddWithValue("@gara", ds.Tables(0).Rows(i)(1).ToString)
                                     cmd_insert.Parameters.AddWithValue("@tipo", ds.Tables("finegara" & i.ToString.Trim).Rows(0)(2))
-                                    cmd_insert.Parameters.AddWithValue("@dataora", Format(ds.Tables("finegara" & i.ToString.Trim).Rows(0)(3), "yyyy-MM-dd HH:mm:ss").ToString())
+                                    cmd_insert.Parameters.AddWithValue("@dataora", Format(ds.Tables("finegara" & i.ToString.Trim).Rows(0)(3), "yyyy-MM-dd HH:mm:ss"))
                                     cmd_insert.Parameters.AddWithValue("@descrizione", ds.Tables("finegara" & i.ToString.Trim).Rows(0)(4).ToString)
                                     cmd_insert.ExecuteNonQuery()
                                 End If

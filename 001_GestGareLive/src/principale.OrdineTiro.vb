@@ -242,7 +242,6 @@ Partial Public Class principale
                                 doc.Add(New AreaBreak(iText.Layout.Properties.AreaBreakType.NEXT_PAGE))
                             End If
                             Dim i4 As Long = 0
-                            i4 = 0
                             Dim prima As Boolean = True
                             Dim di As Integer = 0
                             Dim uu As Long
